@@ -36,7 +36,7 @@ namespace Dorsatix.IDO.Protocol
       this.idoCommands = idoCommands;
     }
 
-    public IDODataSet() : this(null) {}
+    public IDODataSet() : this((IIDOCommands)null) {}
 
     public IDODataSet(IIDOCommands idoCommands, LoadCollectionResponseData loadResponse) : this(idoCommands)
     {

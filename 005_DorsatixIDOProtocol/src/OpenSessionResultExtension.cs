@@ -17,7 +17,7 @@ namespace Dorsatix.IDO.Protocol
         {
             // A password that will soon expire still counts as a successful open. Every other
             // result counts as a failure.
-            if ((result == OpenSessionResult.Successful) ||
+            if ((result == OpenSessionResult.Success) ||
                 (result == OpenSessionResult.PasswordWillExpire))
             {
                 return true;
