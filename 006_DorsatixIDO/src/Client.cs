@@ -725,7 +725,7 @@ namespace Dorsatix.IDO
     /// <returns></returns>
     public string[] GetIDONames()
     {
-      IDORequest request = new IDORequest(RequestType.IDONames);
+      IDORequest request = new IDORequest(RequestType.GetRegisteredIDONames);
       IDOResponse response = GetResponse(request);
       if (response.ErrorInfo != null)
         throw new MGException(response.ErrorInfo.Message);
@@ -1046,7 +1046,7 @@ namespace Dorsatix.IDO
     /// <returns></returns>
     SaveRuntimeFormChangeResponseData IFormsMetadata.SaveRuntimeFormChanges(SaveRuntimeFormChangeRequestData requestData)
     {
-      IDORequest request = new IDORequest(RequestType.SaveRuntimeFormChanges);
+      IDORequest request = new IDORequest(RequestType.SaveRuntimeFormChange);
       IDOResponse response = null;
       request.SetRequestPayload(requestData);
       response = GetResponse(request);
@@ -1262,7 +1262,7 @@ namespace Dorsatix.IDO
       if (!SecurityUtil.IsTrustedAssembly(callingAssembly))
       {
         responseData = new OpenServiceSessionResponseData();
-        responseData.Result = OpenSessionResult.PermissionDenied;
+        responseData.Result = OpenSessionResult.TokenAuthenticationFailed;
       }
       else
       {
@@ -1294,7 +1294,7 @@ namespace Dorsatix.IDO
     //  name and the sign-on token value returned by the server.
     private string CreateServiceAuthenticationToken(string configName)
     {
-      IDOResponse response = GetResponse(new IDORequest(RequestType.SignOnToken));
+      IDOResponse response = GetResponse(new IDORequest(RequestType.GetCryptLogonKey));
       string authArgs = string.Format("{0}|{1}|Service", configName, response.ResponseData.Value);
       return Crypto.GenerateMD5Hash(authArgs.ToUpper(CultureInfo.InvariantCulture));
     }
@@ -1302,7 +1302,7 @@ namespace Dorsatix.IDO
     private void SetAuthenticationToken(OpenSessionRequestData requestData)
     {
       //  Ask the server for a sign-on token.
-      IDOResponse response = GetResponse(new IDORequest(RequestType.SignOnToken));
+      IDOResponse response = GetResponse(new IDORequest(RequestType.GetCryptLogonKey));
 
       //  Authenticate using a hash of the user name, workstation, configuration,
       //  trusted client flag and current session id.
@@ -1420,7 +1420,7 @@ namespace Dorsatix.IDO
 
         HeartbeatPulseRequestData hbData = new HeartbeatPulseRequestData(SessionID);
         //  We create a heartbeat requestData and pass it off to the server out of band.
-        IDORequest request = new IDORequest(RequestType.Heartbeat);
+        IDORequest request = new IDORequest(RequestType.HeartbeatPulse);
         request.SetRequestPayload(hbData);
         IDOResponse response = GetResponse(request);
 

@@ -454,9 +454,9 @@ namespace Integral.IDO
                         }
                         else if (parentTable.Rows[n].RowState == DataRowState.Deleted)
                         {
-                            if (parentTable.Rows[n].IsNull(column) == false)
+                            if (parentTable.Rows[n].IsNull(column, DataRowVersion.Original) == false)
                             {
-                                item.Properties.Add(column.ColumnName, parentTable.Rows[n][column].ToString(), true);
+                                item.Properties.Add(column.ColumnName, parentTable.Rows[n][column, DataRowVersion.Original].ToString(), true);
                             }
                         }
                         else if (parentTable.Rows[n].RowState == DataRowState.Modified)
@@ -729,13 +729,14 @@ namespace Integral.IDO
                         }
                     }
 
+                    DataRowVersion version = ido.Rows[n].RowState == DataRowState.Deleted ? DataRowVersion.Original : DataRowVersion.Current;
                     foreach (DataColumn column in ido.Columns)
                     {
-                        if (ido.Rows[n].IsNull(column) == false)
+                        if (ido.Rows[n].IsNull(column, version) == false)
                         {
                             if (ido.Rows[n].RowState == DataRowState.Added | ido.Rows[n].RowState == DataRowState.Deleted)
                             {
-                                item.Properties.Add(column.ColumnName, ido.Rows[n][column].ToString(), true);
+                                item.Properties.Add(column.ColumnName, ido.Rows[n][column, version].ToString(), true);
                             }
                             else if (ido.Rows[n].RowState == DataRowState.Modified)
                             {
@@ -822,11 +823,11 @@ namespace Integral.IDO
                 {
                     // Values are copied back by position. Entries beyond the caller's array are
                     // dropped, and unreturned positions keep their input.
-                    for (int n = 0; n <= request.CustomLoadMethod.Parameters.Count - 1; n++)
+                    for (int n = 0; n <= response.CustomLoadMethod.Parameters.Count - 1; n++)
                     {
                         if (n < idoLoadArguments.Length)
                         {
-                            idoLoadArguments[n] = request.CustomLoadMethod.Parameters[n].Value; 
+                            idoLoadArguments[n] = response.CustomLoadMethod.Parameters[n].Value; 
                         }
                     }
                 }
@@ -1258,13 +1259,14 @@ namespace Integral.IDO
                         if (string.IsNullOrEmpty(item.ItemID)) throw new Exception("IDOItem.ItemID field is required to make updates to existing data.");
                     }
 
+                    DataRowVersion version = rows[n].RowState == DataRowState.Deleted ? DataRowVersion.Original : DataRowVersion.Current;
                     foreach (DataColumn column in rows[n].Table.Columns)
                     {
-                        if (rows[n].IsNull(column) == false)
+                        if (rows[n].IsNull(column, version) == false)
                         {
                             if (rows[n].RowState == DataRowState.Added | rows[n].RowState == DataRowState.Deleted)
                             {
-                                item.Properties.Add(column.ColumnName, rows[n][column].ToString(), true);
+                                item.Properties.Add(column.ColumnName, rows[n][column, version].ToString(), true);
                             }
                             else if (rows[n].RowState == DataRowState.Modified)
                             {

@@ -146,9 +146,9 @@ namespace Dorsatix.Core.Common
 
 	public static class MGLog
 	{
-		public static void LogMessage(string source, LogMessageTypes type, string message)
+		public static void LogMessage(string source, LogMessageTypes type, string format, params object[] args)
 		{
-			Trace.WriteLine(string.Format("{0} [{1}] {2}", source, type, message));
+			Trace.WriteLine(string.Format("{0} [{1}] {2}", source, type, args.Length == 0 ? format : string.Format(format, args)));
 		}
 	}
 }

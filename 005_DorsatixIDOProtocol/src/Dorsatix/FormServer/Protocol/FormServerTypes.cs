@@ -1,25 +1,17 @@
 using System;
-using System.Collections.Generic;
+using Dorsatix.WinStudio.Enums;
 
 namespace Dorsatix.FormServer.Protocol
 {
 	// Form server definitions that the protocol's form and global-object messages carry. No job
 	// of this project loads or saves forms, so they hold no members beyond those called.
 
-	public enum ScopeType
-	{
-		Vendor,
-		Site,
-		Group,
-		User
-	}
-
 	/// <summary>
 	/// The customization scope a form request applies to.
 	/// </summary>
 	public class ScopeInfo
 	{
-		public ScopeType ScopeType = ScopeType.Vendor;
+		public ScopeTypes ScopeType = ScopeTypes.ZENBEDOR_DEFAULT;
 		public string GroupName = string.Empty;
 		public string UserName = string.Empty;
 

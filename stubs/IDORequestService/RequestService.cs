@@ -1,0 +1,399 @@
+// Stand-in for the ERP's IDO request service: not the real service, only enough of it for this
+// project's clients to run against. It listens on an HttpListener prefix of this machine and
+// answers POSTs to idorequestservice/requestservice.aspx and idorequestservice/configserver.aspx,
+// reading requests and writing responses with 005's own envelope classes.
+//
+// Its collections are the DataTables of a DataSet (IDOData.xml beside it, a DataSet XML with its
+// schema): Users (UserName, Password) and Configurations (Name) check OpenSession, and every other
+// table is a collection. IDOCollections, IdoProperties and Columns are computed from those tables
+// (a table's primary key gives its key properties). Changes are kept in memory while it runs.
+//
+// The one IDO method it carries out:
+//   SLItemwhses.AddQtyOnHand(Item, Whse, Qty, NewQtyOnHand): adds Qty to the QtyOnHand of the
+//   item in the warehouse and answers the new quantity in NewQtyOnHand (by reference).
+// Any other method answers an error.
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Text;
+using System.Threading;
+using Dorsatix.Core.Common;
+using Dorsatix.IDO.Protocol;
+
+namespace IDORequestService
+{
+	public class RequestService : IDisposable
+	{
+		private const string ItemIdColumn = "_ItemId";
+		private readonly HttpListener listener = new HttpListener();
+		private readonly DataSet data;
+		private readonly HashSet<string> sessions = new HashSet<string>();
+
+		public RequestService(string prefix, DataSet data)
+		{
+			this.data = data;
+			listener.Prefixes.Add(prefix);
+			foreach (DataTable table in Collections())
+			{
+				if (!table.Columns.Contains(ItemIdColumn))
+				{
+					table.Columns.Add(ItemIdColumn, typeof(string));
+					foreach (DataRow row in table.Rows)
+						row[ItemIdColumn] = Guid.NewGuid().ToString();
+				}
+			}
+			data.AcceptChanges();
+		}
+
+		public static DataSet LoadData(string path)
+		{
+			DataSet ds = new DataSet();
+			ds.ReadXml(path, XmlReadMode.ReadSchema);
+			return ds;
+		}
+
+		public void Start()
+		{
+			listener.Start();
+			new Thread(() =>
+			{
+				while (listener.IsListening)
+				{
+					try
+					{
+						HttpListenerContext context = listener.GetContext();
+						ThreadPool.QueueUserWorkItem(_ => Handle(context));
+					}
+					catch (Exception) { }
+				}
+			}) { IsBackground = true }.Start();
+		}
+
+		public void Dispose()
+		{
+			listener.Close();
+		}
+
+		private void Handle(HttpListenerContext context)
+		{
+			string path = context.Request.Url.AbsolutePath.ToLowerInvariant();
+			bool configServer = path.EndsWith("/idorequestservice/configserver.aspx");
+			if (!configServer && !path.EndsWith("/idorequestservice/requestservice.aspx"))
+			{
+				Reply(context, 404, "text/plain", "Not found: " + path);
+				return;
+			}
+			IDOResponseEnvelope answer = new IDOResponseEnvelope();
+			try
+			{
+				IDORequestEnvelope envelope = IDORequestEnvelope.FromXml(context.Request.InputStream);
+				string sessionID = configServer ? string.Empty : envelope.SessionID ?? string.Empty;
+				foreach (IDORequest request in envelope.Requests)
+				{
+					IDOResponse response;
+					try
+					{
+						lock (data)
+							response = Process(request, configServer, ref sessionID, context.Request.Url);
+					}
+					catch (Exception ex)
+					{
+						response = new IDOResponse(request.RequestType) { ErrorInfo = new IDOResponseErrorInfo(ex.Message) };
+					}
+					answer.Responses.Add(response);
+				}
+				answer.SessionID = sessionID;
+			}
+			catch (Exception ex)
+			{
+				Reply(context, 400, "text/plain", "Bad request: " + MGException.ExtractMessages(ex));
+				return;
+			}
+			Reply(context, 200, "text/xml", answer.ToXml());
+		}
+
+		private static void Reply(HttpListenerContext context, int status, string contentType, string text)
+		{
+			byte[] bytes = new UTF8Encoding(false).GetBytes(text);
+			context.Response.StatusCode = status;
+			context.Response.ContentType = contentType;
+			context.Response.ContentLength64 = bytes.Length;
+			context.Response.OutputStream.Write(bytes, 0, bytes.Length);
+			context.Response.Close();
+		}
+
+		private IDOResponse Process(IDORequest request, bool configServer, ref string sessionID, Uri url)
+		{
+			RequestType type = request.RequestType;
+			if (configServer != (type == RequestType.GetConfigurations))
+				throw new Exception(string.Format("{0} is not served at {1}.", type, url.AbsolutePath));
+			if (type == RequestType.GetConfigurations)
+				return new IDOResponse(type, GetConfigurations(url));
+			if (type == RequestType.OpenSession)
+			{
+				OpenSessionResponseData opened = OpenSession(OpenSessionRequestData.FromRequestData(request.RequestData));
+				if (opened.LogonSucceeded)
+					sessions.Add(sessionID = Guid.NewGuid().ToString());
+				return new IDOResponse(type, opened);
+			}
+			if (!sessions.Contains(sessionID))
+				throw new Exception("The session is not valid; open a session first.");
+			switch (type)
+			{
+				case RequestType.CloseSession:
+					sessions.Remove(sessionID);
+					sessionID = string.Empty;
+					return new IDOResponse(type);
+				case RequestType.LoadCollection:
+					return new IDOResponse(type, Load(LoadCollectionRequestData.FromRequestData(request.RequestData)));
+				case RequestType.UpdateCollection:
+					try
+					{
+						UpdateCollectionResponseData updated = Update(UpdateCollectionRequestData.FromRequestData(request.RequestData), null);
+						data.AcceptChanges();
+						return new IDOResponse(type, updated);
+					}
+					catch
+					{
+						data.RejectChanges();
+						throw;
+					}
+				case RequestType.Invoke:
+					return new IDOResponse(type, Invoke(InvokeRequestData.FromRequestData(request.RequestData)));
+				default:
+					throw new Exception(string.Format("Request type {0} is not supported by this service.", type));
+			}
+		}
+
+		private GetConfigurationsResponseData GetConfigurations(Uri url)
+		{
+			GetConfigurationsResponseData configurations = new GetConfigurationsResponseData();
+			foreach (DataRow row in data.Tables["Configurations"].Rows)
+			{
+				configurations.Configurations.Add(new ConfigurationInfo
+				{
+					Name = row["Name"].ToString(),
+					AppURL = url.GetLeftPart(UriPartial.Authority) + "/idorequestservice/requestservice.aspx"
+				});
+			}
+			return configurations;
+		}
+
+		private OpenSessionResponseData OpenSession(OpenSessionRequestData request)
+		{
+			OpenSessionResult result = OpenSessionResult.Success;
+			if (!data.Tables["Configurations"].Rows.Cast<DataRow>().Any(r => string.Equals(r["Name"].ToString(), request.ConfigName, StringComparison.OrdinalIgnoreCase)))
+				result = OpenSessionResult.InvalidConfiguration;
+			else if (!data.Tables["Users"].Rows.Cast<DataRow>().Any(r => string.Equals(r["UserName"].ToString(), request.UserName, StringComparison.OrdinalIgnoreCase)
+				&& r["Password"].ToString() == request.Password.Value))
+				result = OpenSessionResult.InvalidCredentials;
+			return new OpenSessionResponseData { Result = result };
+		}
+
+		private IEnumerable<DataTable> Collections()
+		{
+			return data.Tables.Cast<DataTable>().Where(t => t.TableName != "Users" && t.TableName != "Configurations");
+		}
+
+		private DataTable Collection(string name)
+		{
+			DataTable table = Collections().FirstOrDefault(t => string.Equals(t.TableName, TextUtil.TrimIDOPrefix(name), StringComparison.OrdinalIgnoreCase));
+			if (table == null)
+				throw new Exception(string.Format("Collection {0} does not exist.", name));
+			return table;
+		}
+
+		private static IEnumerable<DataColumn> Properties(DataTable table)
+		{
+			return table.Columns.Cast<DataColumn>().Where(c => c.ColumnName != ItemIdColumn);
+		}
+
+		private static string DataType(Type type)
+		{
+			return type == typeof(decimal) || type == typeof(double) ? "Decimal"
+				: type == typeof(int) || type == typeof(long) || type == typeof(short) ? "Integer"
+				: type == typeof(DateTime) ? "Date" : type == typeof(Guid) ? "GUID" : "String";
+		}
+
+		/// <summary>
+		/// The metadata collections, built from the data's own tables.
+		/// </summary>
+		private DataTable MetadataCollection(string name)
+		{
+			DataTable table = new DataTable(name);
+			switch (TextUtil.TrimIDOPrefix(name).ToUpperInvariant())
+			{
+				case "IDOCOLLECTIONS":
+					table.Columns.Add("CollectionName");
+					table.Columns.Add("CollectionDesc");
+					table.Columns.Add("RevisionNo", typeof(int));
+					table.Columns.Add("RevisionDate", typeof(DateTime));
+					table.Columns.Add("DevelopmentFlag", typeof(int));
+					table.Columns.Add("RowPointer", typeof(Guid));
+					foreach (DataTable collection in Collections())
+						table.Rows.Add(collection.TableName, collection.TableName, 1, new DateTime(2000, 1, 1), 0, Guid.NewGuid());
+					return table;
+				case "IDOPROPERTIES":
+					foreach (string column in new[] { "CollectionName", "PropertyName", "PropertyType", "ColumnName", "EffectiveDataType", "EffectiveDataLength",
+						"EffectiveDataDecimalPos", "EffectiveIsReadOnly", "EffectiveDefaultValue", "EffectiveIsRequired", "DevelopmentFlag", "RowPointer", "IsKey" })
+						table.Columns.Add(column, column.StartsWith("Effective") && column != "EffectiveDataType" && column != "EffectiveDefaultValue"
+							|| column == "PropertyType" || column == "DevelopmentFlag" || column == "IsKey" ? typeof(int) : column == "RowPointer" ? typeof(Guid) : typeof(string));
+					foreach (DataTable collection in Collections())
+					{
+						foreach (DataColumn column in Properties(collection))
+						{
+							int key = collection.PrimaryKey.Contains(column) ? 1 : 0;
+							table.Rows.Add(collection.TableName, column.ColumnName, 0, column.ColumnName, DataType(column.DataType), column.MaxLength > 0 ? column.MaxLength : 0,
+								column.DataType == typeof(decimal) ? 8 : 0, 0, column.DefaultValue is DBNull ? "" : MGType.ToInternal(column.DefaultValue), key, 0, Guid.NewGuid(), key);
+						}
+					}
+					return table;
+				case "COLUMNS":
+					table.Columns.Add("TableName");
+					table.Columns.Add("ColumnName");
+					table.Columns.Add("BaseType");
+					table.Columns.Add("ColumnPrecision", typeof(int));
+					table.Columns.Add("ColumnScale", typeof(int));
+					foreach (DataTable collection in Collections())
+					{
+						foreach (DataColumn column in Properties(collection))
+							table.Rows.Add(collection.TableName, column.ColumnName, DataType(column.DataType).ToLowerInvariant(), column.DataType == typeof(decimal) ? 19 : 0, column.DataType == typeof(decimal) ? 8 : 0);
+					}
+					return table;
+				default:
+					return null;
+			}
+		}
+
+		private LoadCollectionResponseData Load(LoadCollectionRequestData request)
+		{
+			DataTable table = MetadataCollection(request.IDOName) ?? Collection(request.IDOName);
+			string[] properties = request.PropertyList.GetArray();
+			foreach (string property in properties)
+			{
+				if (!table.Columns.Contains(property) || property == ItemIdColumn)
+					throw new Exception(string.Format("Property {0} does not exist in collection {1}.", property, request.IDOName));
+			}
+			if (request.HasCustomLoadMethod && !string.IsNullOrEmpty(request.CustomLoadMethod.Name))
+				throw new Exception(string.Format("Custom load method {0} is not supported by this service.", request.CustomLoadMethod.Name));
+			DataRow[] rows = table.Select(request.Filter ?? string.Empty, request.OrderBy ?? string.Empty);
+			LoadCollectionResponseData response = new LoadCollectionResponseData(request);
+			foreach (DataRow row in request.RecordCap > 0 ? rows.Take(request.RecordCap) : rows)
+			{
+				response.AddNewItem(properties.Select(p => (object)MGType.ToInternal(row[p])).ToArray());
+				response.Items[response.Items.Count - 1].ItemID = table.Columns.Contains(ItemIdColumn) ? row[ItemIdColumn].ToString() : string.Empty;
+			}
+			return response;
+		}
+
+		private class RowAccessor : IIDOItemPropertyAccessor
+		{
+			private readonly DataRow row;
+			public RowAccessor(DataRow row) { this.row = row; }
+			public string GetPropertyValue(string name) { return MGType.ToInternal(row[name, row.RowState == DataRowState.Deleted ? DataRowVersion.Original : DataRowVersion.Current]); }
+		}
+
+		/// <summary>
+		/// Inserts, updates and deletes the items in order, then their nested updates with the
+		/// LinkBy values of their row; answers each item with its ID and every property.
+		/// </summary>
+		private UpdateCollectionResponseData Update(UpdateCollectionRequestData request, DataRow parent)
+		{
+			if (parent != null)
+				request.UpdateLinkByPropertiesFromParent(new RowAccessor(parent));
+			DataTable table = Collection(request.IDOName);
+			UpdateCollectionResponseData response = new UpdateCollectionResponseData(request);
+			foreach (IDOUpdateItem item in request.Items)
+			{
+				DataRow row;
+				if (item.Action == UpdateAction.Insert)
+				{
+					row = table.NewRow();
+					row[ItemIdColumn] = Guid.NewGuid().ToString();
+					SetValues(row, item, false);
+					table.Rows.Add(row);
+				}
+				else
+				{
+					row = Find(table, item);
+					if (item.Action == UpdateAction.Update)
+						SetValues(row, item, true);
+				}
+				IDOUpdateItem answer = new IDOUpdateItem { Action = item.Action, ItemID = row[ItemIdColumn].ToString(), UseOptimisticLocking = item.UseOptimisticLocking };
+				if (item.HasItemNumber)
+					answer.ItemNumber = item.ItemNumber;
+				foreach (DataColumn column in Properties(table))
+					answer.Properties.Add(column.ColumnName, MGType.ToInternal(row[column]), false);
+				foreach (UpdateCollectionDataBase nested in item.NestedUpdates)
+					answer.AddNestedUpdate(Update((UpdateCollectionRequestData)nested, row));
+				if (item.Action == UpdateAction.Delete)
+					row.Delete();
+				response.Items.Add(answer);
+			}
+			return response;
+		}
+
+		private static DataRow Find(DataTable table, IDOUpdateItem item)
+		{
+			DataRow row = null;
+			if (item.UseOptimisticLocking && !string.IsNullOrEmpty(item.ItemID))
+				row = table.Rows.Cast<DataRow>().FirstOrDefault(r => r.RowState != DataRowState.Deleted && r[ItemIdColumn].ToString() == item.ItemID);
+			else if (table.PrimaryKey.Length > 0)
+				row = table.Rows.Find(table.PrimaryKey.Select(c => ParseValue(c, PropertyValue(item, c.ColumnName))).ToArray());
+			if (row == null || row.RowState == DataRowState.Deleted)
+				throw new Exception(string.Format("{0}: the record to {1} was not found.", table.TableName, item.Action.ToString().ToLowerInvariant()));
+			return row;
+		}
+
+		private static string PropertyValue(IDOUpdateItem item, string name)
+		{
+			IDOUpdateProperty property = item.Properties[name];
+			if (property == null)
+				throw new Exception(string.Format("Key property {0} is missing.", name));
+			return property.Value;
+		}
+
+		private static void SetValues(DataRow row, IDOUpdateItem item, bool modifiedOnly)
+		{
+			foreach (IDOUpdateProperty property in item.Properties)
+			{
+				DataColumn column = row.Table.Columns[property.Name];
+				if (column == null || column.ColumnName == ItemIdColumn)
+					throw new Exception(string.Format("Property {0} does not exist in collection {1}.", property.Name, row.Table.TableName));
+				if (property.Modified || !modifiedOnly)
+					row[column] = ParseValue(column, property.Value);
+			}
+		}
+
+		private static object ParseValue(DataColumn column, string text)
+		{
+			object value;
+			if (column.DataType != typeof(string) && MGType.IsNull(text))
+				return DBNull.Value;
+			if (!TextUtil.ParseNormalizedString(text, column.DataType, out value))
+				throw new Exception(string.Format("Property {0}: '{1}' is not a valid {2}.", column.ColumnName, text, DataType(column.DataType)));
+			return value;
+		}
+
+		private InvokeResponseData Invoke(InvokeRequestData request)
+		{
+			if (!string.Equals(request.IDOName, "SLItemwhses", StringComparison.OrdinalIgnoreCase) || !string.Equals(request.MethodName, "AddQtyOnHand", StringComparison.OrdinalIgnoreCase))
+				throw new Exception(string.Format("Method {0}.{1} is not supported by this service.", request.IDOName, request.MethodName));
+			if (request.Parameters.Count != 4)
+				throw new Exception("AddQtyOnHand takes Item, Whse, Qty and NewQtyOnHand.");
+			DataTable table = Collection("SLItemwhses");
+			string item = request.Parameters[0].Value, whse = request.Parameters[1].Value;
+			DataRow row = table.Rows.Cast<DataRow>().FirstOrDefault(r => r["Item"].ToString() == item && r["Whse"].ToString() == whse);
+			if (row == null)
+				throw new Exception(string.Format("Item {0} is not stocked in warehouse {1}.", item, whse));
+			row["QtyOnHand"] = (row["QtyOnHand"] is DBNull ? 0m : (decimal)row["QtyOnHand"]) + (decimal)ParseValue(table.Columns["QtyOnHand"], request.Parameters[2].Value);
+			data.AcceptChanges();
+			InvokeResponseData response = new InvokeResponseData(request) { ReturnValue = "0" };
+			response.Parameters[3].Value = MGType.ToInternal(row["QtyOnHand"]);
+			return response;
+		}
+	}
+}
