@@ -670,7 +670,8 @@ namespace InventoryImporter
                     // ItemNo comes back as the index that was sent, which locates the row to
                     // update.
                     int rownumber = Conversions.ToInteger(item.ItemNo);
-                    if (ido.Rows.Count >= rownumber)
+                    // A deleted row can't take values; AcceptChanges below removes it.
+                    if (ido.Rows.Count >= rownumber && ido.Rows[rownumber].RowState != DataRowState.Deleted)
                     {
                         // The identity column is created on the first save so the next save can
                         // identify rows by ID.
@@ -678,8 +679,6 @@ namespace InventoryImporter
                         {
                             ido.Columns.Add("_ItemId", typeof(string));
                         }
-                        // A deleted row cannot be written to, so an item for a deleted row ends
-                        // the save with an exception before AcceptChanges runs.
                         ido.Rows[rownumber]["_ItemId"] = item.ID;
                         for (int i = 0, loopTo = item.Properties.Count - 1; i <= loopTo; i++)
                         {
