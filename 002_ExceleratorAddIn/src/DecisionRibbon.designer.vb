@@ -244,13 +244,3 @@ Partial Class DecisionRibbon
     Friend WithEvents RunSimulationButton As Microsoft.Office.Tools.Ribbon.RibbonButton
     Friend WithEvents SimulatorDocsButton As Microsoft.Office.Tools.Ribbon.RibbonButton
 End Class
-
-Partial Class ThisRibbonCollection
-
-    <System.Diagnostics.DebuggerNonUserCode()>
-    Friend ReadOnly Property DecisionRibbon() As ExceleratorAddIn.DecisionRibbon
-        Get
-            Return Me.GetRibbon(Of ExceleratorAddIn.DecisionRibbon)()
-        End Get
-    End Property
-End Class

@@ -346,21 +346,19 @@ namespace Microsoft.Office.Interop.Excel
 			set { ((Range)this[RowIndex, ColumnIndex]).Value2 = value is Range ? ((Range)value).Value2 : value; }
 		}
 
-		public int Count { get { return (LastRow - Row + 1) * (LastColumn - Column + 1); } }
+		/// <summary>
+		/// Cells, or rows (through Rows) or columns (through Columns).
+		/// </summary>
+		public int Count { get { return counting == 'R' ? LastRow - Row + 1 : counting == 'C' ? LastColumn - Column + 1 : (LastRow - Row + 1) * (LastColumn - Column + 1); } }
 
+		private char counting;
 		public Range Cells { get { return this; } }
-		public Range Rows { get { return this; } }
-		public Range Columns { get { return new ColumnCount(this); } }
+		public Range Rows { get { return new Range(sheet, Row, Column, LastRow, LastColumn) { counting = 'R' }; } }
+		public Range Columns { get { return new Range(sheet, Row, Column, LastRow, LastColumn) { counting = 'C' }; } }
 		public Range EntireRow { get { return new Range(sheet, Row, 1, LastRow, Worksheet.MaxColumns); } }
 		public Range EntireColumn { get { return new Range(sheet, 1, Column, Worksheet.MaxRows, LastColumn); } }
 		public Font Font { get { return new Font(this); } }
 		public Validation Validation { get { return new Validation(this); } }
-
-		private class ColumnCount : Range
-		{
-			public ColumnCount(Range r) : base(r.sheet, r.Row, r.Column, r.LastRow, r.LastColumn) { }
-			public new int Count { get { return LastColumn - Column + 1; } }
-		}
 
 		public object Value2
 		{
