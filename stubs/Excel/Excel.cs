@@ -404,12 +404,22 @@ namespace Microsoft.Office.Interop.Excel
 		}
 
 		/// <summary>
-		/// The style that applies to the top-left cell: its own, else its row's, else its column's.
+		/// The style that applies to the top-left cell: each part its own, else its row's, else its column's.
 		/// </summary>
 		internal Cell Style()
 		{
-			Cell cell;
-			return sheet.CellAt(Row, Column, false) ?? (sheet.RowStyles.TryGetValue(Row, out cell) ? cell : sheet.ColumnStyles.TryGetValue(Column, out cell) ? cell : null);
+			Cell own = sheet.CellAt(Row, Column, false), row, column;
+			sheet.RowStyles.TryGetValue(Row, out row);
+			sheet.ColumnStyles.TryGetValue(Column, out column);
+			Cell[] styles = new[] { own, row, column }.Where(s => s != null).ToArray();
+			return styles.Length == 0 ? null : new Cell
+			{
+				NumberFormat = styles.Select(s => s.NumberFormat).FirstOrDefault(v => v != null),
+				Bold = styles.Select(s => s.Bold).FirstOrDefault(v => v != null),
+				FontSize = styles.Select(s => s.FontSize).FirstOrDefault(v => v != null),
+				HorizontalAlignment = styles.Select(s => s.HorizontalAlignment).FirstOrDefault(v => v != null),
+				Orientation = styles.Select(s => s.Orientation).FirstOrDefault(v => v != null)
+			};
 		}
 
 		/// <summary>

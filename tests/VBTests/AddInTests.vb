@@ -60,4 +60,18 @@ Public Class AddInTests
         Assert.Equal("ADU2", Common.GetUniqueSheetName(_host.Excel.ActiveWindow, "ADU", 0))
         Assert.Equal("Rates", Common.GetUniqueSheetName(_host.Excel.ActiveWindow, "Rates", 0))
     End Sub
+    <Fact>
+    Public Sub AboutTipShowsTheStoredKey()
+        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(RegistryHelper.KeyPath)
+            key.SetValue("LicenseKey", "TEST-KEY-1234")
+        End Using
+        Try
+            Dim about = _host.Ribbon.Tabs(0).Groups(0).Items.OfType(Of Microsoft.Office.Tools.Ribbon.RibbonButton)().First(Function(b) b.Name = "AboutButton")
+            _host.WaitFor(Function() about.SuperTip.StartsWith("License Key: TEST-KEY-1234"))
+            Assert.EndsWith("GALTAVEX Excelerator Data Toolset: an Excel add-in for loading and reading ERP data through the IDO request web service.", about.SuperTip)
+        Finally
+            Microsoft.Win32.Registry.CurrentUser.DeleteSubKey(RegistryHelper.KeyPath)
+        End Try
+        Assert.Equal("", RegistryHelper.GetLicenseKey())
+    End Sub
 End Class
