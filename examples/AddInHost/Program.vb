@@ -14,6 +14,7 @@ Public Module Program
         Dim path As String = IO.Path.GetFullPath(If(args.Length > 0, args(0), "AddInHost.xlsx"))
         Dim excel As New Excel.Application()
         Dim book As Excel.Workbook = If(File.Exists(path), excel.Workbooks.Open(path), excel.Workbooks.Add())
+        If Not File.Exists(path) Then book.SaveAs(path)
         Dim addIn As New ExceleratorAddIn.ThisAddIn(New Microsoft.Office.Tools.Factory(New RibbonFactory()), excel)
         Dim window As New Form() With {.Text = "Excel stand-in: " & path, .Width = 1000, .Height = 320}
         Dim tips As New ToolTip()
