@@ -47,8 +47,10 @@ Public Class ExchangeClient
 
             Dim FolderUniqueId As String = Me.InternalFindFolder(strIDOName)
 
-            'Call the internal function to retrieve values.
-            Return Me.InternalLoadDataSet(FolderUniqueId, strPropertyList, strFilter, strOrderBy, iRecordCap)
+            'Call the internal function to retrieve values; the table keeps the folder's name, which SaveDataSet looks up.
+            Dim loaded As DataSet = Me.InternalLoadDataSet(FolderUniqueId, strPropertyList, strFilter, strOrderBy, iRecordCap)
+            loaded.Tables(0).TableName = strIDOName
+            Return loaded
         Catch ex As Exception
             Throw ex
         End Try
@@ -454,6 +456,7 @@ Public Class ExchangeClient
             If sender.Table.Columns.Contains("_IsSubmitted") Then sender("_IsSubmitted") = memo.IsSubmitted
             If sender.Table.Columns.Contains("_IsUnmodified") Then sender("_IsUnmodified") = memo.IsUnmodified
             If sender.Table.Columns.Contains("_ItemClass") Then sender("_ItemClass") = memo.ItemClass
+            If sender.Table.Columns.Contains("_Class") Then sender("_Class") = memo.ItemClass
             If sender.Table.Columns.Contains("_LastModifiedName") Then sender("_LastModifiedName") = memo.LastModifiedName
             If sender.Table.Columns.Contains("_LastModifiedTime") Then sender("_LastModifiedTime") = memo.LastModifiedTime
             If sender.Table.Columns.Contains("_MimeContent") Then sender("_MimeContent") = memo.MimeContent
@@ -797,9 +800,9 @@ Public Class ExchangeClient
             If ido Is Nothing Then Exit Sub
             If ido.Tables.Count = 0 Then Exit Sub
             If ido.Tables(0).Rows.Count = 0 Then Exit Sub
-            If ido.Tables(0).TableName.Trim() = "" Then Throw New Exception("DataTable.TableName must be FolderId")
+            If ido.Tables(0).TableName.Trim() = "" Then Throw New Exception("DataTable.TableName must be the folder's name")
 
-            Me.InternalFindFolder(ido.Tables(0).TableName)
+            Dim folderUniqueId As String = Me.InternalFindFolder(ido.Tables(0).TableName)
 
             Dim mChanges As DataTable
             Dim dChanges As DataTable
@@ -808,6 +811,9 @@ Public Class ExchangeClient
             mChanges = ido.Tables(0).GetChanges(DataRowState.Added)
             dChanges = ido.Tables(0).GetChanges(DataRowState.Deleted)
             zChanges = ido.Tables(0).GetChanges(DataRowState.Modified)
+            For Each changes As DataTable In {mChanges, dChanges, zChanges}
+                If changes IsNot Nothing Then changes.TableName = folderUniqueId
+            Next
 
             If mChanges IsNot Nothing AndAlso mChanges.Rows.Count > 0 Then
                 Me.InternalInsert(mChanges)
