@@ -398,47 +398,11 @@ Partial Public Class SimulationData
     End Class
 
     Public Class PullItemSimHistoryRow
-        Inherits DataRow
+        Inherits PullItemQuantityRow
 
         Friend Sub New(builder As DataRowBuilder)
             MyBase.New(builder)
         End Sub
-
-        Public Property pull_item As String
-            Get
-                Return CStr(Me("pull_item"))
-            End Get
-            Set(value As String)
-                Me("pull_item") = value
-            End Set
-        End Property
-
-        Public Property whse As String
-            Get
-                Return CStr(Me("whse"))
-            End Get
-            Set(value As String)
-                Me("whse") = value
-            End Set
-        End Property
-
-        Public Property PullItemDate As Date
-            Get
-                Return CDate(Me("PullItemDate"))
-            End Get
-            Set(value As Date)
-                Me("PullItemDate") = value
-            End Set
-        End Property
-
-        Public Property PullItemQty As Decimal
-            Get
-                Return CDec(Me("PullItemQty"))
-            End Get
-            Set(value As Decimal)
-                Me("PullItemQty") = value
-            End Set
-        End Property
     End Class
 
     Public Class PullItemSimForecastDataTable
@@ -467,47 +431,11 @@ Partial Public Class SimulationData
     End Class
 
     Public Class PullItemSimForecastRow
-        Inherits DataRow
+        Inherits PullItemQuantityRow
 
         Friend Sub New(builder As DataRowBuilder)
             MyBase.New(builder)
         End Sub
-
-        Public Property pull_item As String
-            Get
-                Return CStr(Me("pull_item"))
-            End Get
-            Set(value As String)
-                Me("pull_item") = value
-            End Set
-        End Property
-
-        Public Property whse As String
-            Get
-                Return CStr(Me("whse"))
-            End Get
-            Set(value As String)
-                Me("whse") = value
-            End Set
-        End Property
-
-        Public Property PullItemDate As Date
-            Get
-                Return CDate(Me("PullItemDate"))
-            End Get
-            Set(value As Date)
-                Me("PullItemDate") = value
-            End Set
-        End Property
-
-        Public Property PullItemQty As Decimal
-            Get
-                Return CDec(Me("PullItemQty"))
-            End Get
-            Set(value As Decimal)
-                Me("PullItemQty") = value
-            End Set
-        End Property
     End Class
 
     Public Class OutputDataDataTable
@@ -1401,6 +1329,53 @@ Partial Public Class SimulationData
             End Get
             Set(value As Decimal)
                 Me("Week13") = value
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' A dated quantity of an item in a warehouse: a row of PullItemSimHistory or PullItemSimForecast.
+    ''' </summary>
+    Public MustInherit Class PullItemQuantityRow
+        Inherits DataRow
+
+        Protected Sub New(builder As DataRowBuilder)
+            MyBase.New(builder)
+        End Sub
+
+        Public Property pull_item As String
+            Get
+                Return CStr(Me("pull_item"))
+            End Get
+            Set(value As String)
+                Me("pull_item") = value
+            End Set
+        End Property
+
+        Public Property whse As String
+            Get
+                Return CStr(Me("whse"))
+            End Get
+            Set(value As String)
+                Me("whse") = value
+            End Set
+        End Property
+
+        Public Property PullItemDate As Date
+            Get
+                Return CDate(Me("PullItemDate"))
+            End Get
+            Set(value As Date)
+                Me("PullItemDate") = value
+            End Set
+        End Property
+
+        Public Property PullItemQty As Decimal
+            Get
+                Return CDec(Me("PullItemQty"))
+            End Get
+            Set(value As Decimal)
+                Me("PullItemQty") = value
             End Set
         End Property
     End Class
