@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Globalization;
 using System.Runtime.CompilerServices;
+using Dorsatix.Core.Common;
 
 namespace Integral.IDO
 {
@@ -14,7 +15,6 @@ namespace Integral.IDO
     {
         private const string IsModifiedKey = "IsModified";
         private const string RecordIdsKey = "RecordIds";
-        private const string IDODateFormat = "yyyyMMdd HH:mm:ss.fff";
         private static readonly ConditionalWeakTable<DataRow, string> recordIds = new ConditionalWeakTable<DataRow, string>();
 
         public static bool IsNumeric(string value)
@@ -84,7 +84,7 @@ namespace Integral.IDO
         public static DateTime GetDate(DataRow row, string name)
         {
             DateTime value;
-            return DateTime.TryParseExact(GetString(row, name), IDODateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, out value) ? value : DateTime.MinValue;
+            return DateTime.TryParseExact(GetString(row, name), TextUtil.NormalizedDateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, out value) ? value : DateTime.MinValue;
         }
     }
 }

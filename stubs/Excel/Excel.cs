@@ -264,7 +264,7 @@ namespace Microsoft.Office.Interop.Excel
 			get
 			{
 				var used = cells.Where(c => c.Value.Value != null).Select(c => c.Key).ToList();
-				return new Range(this, 1, 1, used.Count == 0 ? 1 : used.Max(k => (int)(k >> 16)), used.Count == 0 ? 1 : used.Max(k => (int)(k & 0xFFFF)));
+				return new Range(this, 1, 1, used.Count == 0 ? 1 : used.Max(k => RowOf(k)), used.Count == 0 ? 1 : used.Max(k => ColumnOf(k)));
 			}
 		}
 
@@ -279,6 +279,10 @@ namespace Microsoft.Office.Interop.Excel
 
 		internal IEnumerable<KeyValuePair<long, Cell>> AllCells { get { return cells; } }
 
+		internal static int RowOf(long key) { return (int)(key >> 16); }
+
+		internal static int ColumnOf(long key) { return (int)(key & 0xFFFF); }
+
 		internal void WriteTo(IXLWorksheet target)
 		{
 			foreach (var entry in ColumnStyles)
@@ -287,7 +291,7 @@ namespace Microsoft.Office.Interop.Excel
 				Apply(target.Row(entry.Key).Style, entry.Value);
 			foreach (var entry in cells)
 			{
-				IXLCell cell = target.Cell((int)(entry.Key >> 16), (int)(entry.Key & 0xFFFF));
+				IXLCell cell = target.Cell(RowOf(entry.Key), ColumnOf(entry.Key));
 				Apply(cell.Style, entry.Value);
 				if (entry.Value.Value != null)
 				{
@@ -317,7 +321,7 @@ namespace Microsoft.Office.Interop.Excel
 	/// <summary>
 	/// A rectangle of cells, from (Row, Column) to (LastRow, LastColumn), 1-based.
 	/// </summary>
-	public class Range : IEnumerable
+	public class Range
 	{
 		private readonly Worksheet sheet;
 
@@ -395,7 +399,7 @@ namespace Microsoft.Office.Interop.Excel
 		/// </summary>
 		public object AutoFit()
 		{
-			foreach (var group in sheet.AllCells.Where(c => c.Value.Value != null).GroupBy(c => (int)(c.Key & 0xFFFF)))
+			foreach (var group in sheet.AllCells.Where(c => c.Value.Value != null).GroupBy(c => Worksheet.ColumnOf(c.Key)))
 			{
 				if (group.Key >= Column && group.Key <= LastColumn)
 					sheet.ColumnWidths[group.Key] = Math.Min(255, group.Max(c => Convert.ToString(c.Value.Value).Length) + 2);
@@ -435,7 +439,7 @@ namespace Microsoft.Office.Interop.Excel
 			{
 				foreach (var entry in sheet.AllCells.ToList())
 				{
-					int r = (int)(entry.Key >> 16), c = (int)(entry.Key & 0xFFFF);
+					int r = Worksheet.RowOf(entry.Key), c = Worksheet.ColumnOf(entry.Key);
 					if (r >= Row && r <= LastRow && c >= Column && c <= LastColumn) change(entry.Value);
 				}
 				return;
@@ -443,13 +447,6 @@ namespace Microsoft.Office.Interop.Excel
 			for (int r = Row; r <= LastRow; r++)
 				for (int c = Column; c <= LastColumn; c++)
 					change(sheet.CellAt(r, c, true));
-		}
-
-		public IEnumerator GetEnumerator()
-		{
-			for (int r = Row; r <= Math.Min(LastRow, Row + 10000); r++)
-				for (int c = Column; c <= Math.Min(LastColumn, Column + 1000); c++)
-					yield return this[r - Row + 1, c - Column + 1];
 		}
 	}
 

@@ -424,10 +424,14 @@ namespace Microsoft.Exchange.WebServices.Data
 			return Convert.ToBase64String(Encoding.UTF8.GetBytes(relativePath)).Replace('/', '_').Replace('+', '-');
 		}
 
+		public static string RelativePath(string folderId)
+		{
+			return Encoding.UTF8.GetString(Convert.FromBase64String(folderId.Replace('_', '/').Replace('-', '+')));
+		}
+
 		public static string Folder(string folderId)
 		{
-			string relative = Encoding.UTF8.GetString(Convert.FromBase64String(folderId.Replace('_', '/').Replace('-', '+')));
-			return Path.Combine(ExchangeService.StoreFolder, relative);
+			return Path.Combine(ExchangeService.StoreFolder, RelativePath(folderId));
 		}
 
 		public static string File(string itemId)
@@ -455,7 +459,7 @@ namespace Microsoft.Exchange.WebServices.Data
 			string parent = Store.Folder(parentFolderId.UniqueId);
 			if (!Directory.Exists(parent))
 				throw new DirectoryNotFoundException("The folder does not exist.");
-			string relativeParent = Encoding.UTF8.GetString(Convert.FromBase64String(parentFolderId.UniqueId.Replace('_', '/').Replace('-', '+')));
+			string relativeParent = Store.RelativePath(parentFolderId.UniqueId);
 			return new FindFoldersResults(Directory.GetDirectories(parent).OrderBy(d => d).Take(view.PageSize)
 				.Select(d => new Folder(new FolderId(Store.Id(Path.Combine(relativeParent, Path.GetFileName(d)))), Path.GetFileName(d))).ToList());
 		}

@@ -237,10 +237,19 @@ namespace IDORequestService
 						table.Rows.Add(collection.TableName, collection.TableName, 1, new DateTime(2000, 1, 1), 0, Guid.NewGuid());
 					return table;
 				case "IDOPROPERTIES":
-					foreach (string column in new[] { "CollectionName", "PropertyName", "PropertyType", "ColumnName", "EffectiveDataType", "EffectiveDataLength",
-						"EffectiveDataDecimalPos", "EffectiveIsReadOnly", "EffectiveDefaultValue", "EffectiveIsRequired", "DevelopmentFlag", "RowPointer", "IsKey" })
-						table.Columns.Add(column, column.StartsWith("Effective") && column != "EffectiveDataType" && column != "EffectiveDefaultValue"
-							|| column == "PropertyType" || column == "DevelopmentFlag" || column == "IsKey" ? typeof(int) : column == "RowPointer" ? typeof(Guid) : typeof(string));
+					table.Columns.Add("CollectionName");
+					table.Columns.Add("PropertyName");
+					table.Columns.Add("PropertyType", typeof(int));
+					table.Columns.Add("ColumnName");
+					table.Columns.Add("EffectiveDataType");
+					table.Columns.Add("EffectiveDataLength", typeof(int));
+					table.Columns.Add("EffectiveDataDecimalPos", typeof(int));
+					table.Columns.Add("EffectiveIsReadOnly", typeof(int));
+					table.Columns.Add("EffectiveDefaultValue");
+					table.Columns.Add("EffectiveIsRequired", typeof(int));
+					table.Columns.Add("DevelopmentFlag", typeof(int));
+					table.Columns.Add("RowPointer", typeof(Guid));
+					table.Columns.Add("IsKey", typeof(int));
 					foreach (DataTable collection in Collections())
 					{
 						foreach (DataColumn column in Properties(collection))

@@ -125,8 +125,7 @@ namespace Dorsatix.IDO.Protocol
 			{
 				if (NestedUpdates.Count == 0)
 					return null;
-				XmlDocument doc = new XmlDocument();
-				return nestedUpdates.ConvertAll(u => { doc.LoadXml(u.ToXml()); return doc.DocumentElement; }).ToArray();
+				return nestedUpdates.ConvertAll(u => { XmlDocument doc = new XmlDocument(); doc.LoadXml(u.ToXml()); return doc.DocumentElement; }).ToArray();
 			}
 			set { nestedUpdates.Clear(); nestedElements = value; }
 		}
