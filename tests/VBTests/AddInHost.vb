@@ -44,13 +44,21 @@ Public NotInheritable Class AddInHost
     ''' Pumps the window messages (so awaited work and dialogs go on) until the condition holds.
     ''' </summary>
     Public Sub WaitFor(condition As Func(Of Boolean))
-        Dim until As Date = Date.Now.AddSeconds(30)
-        While Not condition()
-            If Date.Now > until Then Throw New TimeoutException("Waited 30 s; dialogs: " & String.Join(" / ", Dialogs))
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
+        If Not Pump(condition, 30) Then Throw New TimeoutException("Waited 30 s; dialogs: " & String.Join(" / ", Dialogs))
     End Sub
+
+    ''' <summary>
+    ''' Pumps this thread's window messages until the condition holds (True) or the time is up (False).
+    ''' </summary>
+    Public Shared Function Pump(condition As Func(Of Boolean), seconds As Integer) As Boolean
+        Dim until As Date = Date.Now.AddSeconds(seconds)
+        While Not condition()
+            If Date.Now > until Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+        Return True
+    End Function
 
     Private Sub AnswerDialogs(state As Object)
         For Each form As Form In Application.OpenForms.Cast(Of Form)().ToList()

@@ -66,12 +66,7 @@ Public Class SimulatorTests
         worker.RunWorkerAsync()
         ' The worker reports to the thread that started it, as to the main form's, so that thread
         ' pumps its messages while it waits.
-        Dim until As Date = Date.Now.AddSeconds(60)
-        While Not done.IsSet AndAlso Date.Now < until
-            Windows.Forms.Application.DoEvents()
-            Threading.Thread.Sleep(10)
-        End While
-        Assert.True(done.IsSet)
+        Assert.True(AddInHost.Pump(Function() done.IsSet, 60))
         If failure IsNot Nothing Then Throw failure
         Return log
     End Function
