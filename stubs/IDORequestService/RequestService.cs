@@ -8,16 +8,29 @@
 // table is a collection. IDOCollections, IdoProperties and Columns are computed from those tables
 // (a table's primary key gives its key properties). Changes are kept in memory while it runs.
 //
-// The one IDO method it carries out:
+// The IDO methods it carries out:
 //   SLItemwhses.AddQtyOnHand(Item, Whse, Qty, NewQtyOnHand): adds Qty to the QtyOnHand of the
 //   item in the warehouse and answers the new quantity in NewQtyOnHand (by reference).
-// Any other method answers an error.
+//   ExternalDataStores.FetchDataStoreEntrySp(AccessKey, Entry, Infobar): answers the entry that
+//   the ExternalDataStores table holds for the key in Entry (by reference); an unknown key
+//   answers a message in Infobar and the return value 16.
+// Any other method answers an error. The one custom load method:
+//   SLItemwhses.LoadWhse(Whse, RowCount): loads the rows of the warehouse Whse (with the request's
+//   own filter, order and cap besides) and answers their count in RowCount (by reference).
+//
+// Sessions: OpenSession with a user and password, or with a token for a trusted workstation
+// (the hash of the request's fields and the session id that GetCryptLogonKey answered); the
+// same for OpenServiceSession with its service token. Impersonate checks the user's password,
+// which comes encrypted under a phrase built from that password and the user.
+//
+// RequestService serves HTTP; Process(envelope, null) serves a caller in the same process.
 using System;
 using System.Collections.Generic;
 using System.Data;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
 using Dorsatix.Core.Common;
@@ -28,14 +41,24 @@ namespace IDORequestService
 	public class RequestService : IDisposable
 	{
 		private const string ItemIdColumn = "_ItemId";
+		private const int ClientRetryMinutes = 1;
+		private static readonly string[] NotCollections = { "Users", "Configurations", "ExternalDataStores" };
 		private readonly HttpListener listener = new HttpListener();
 		private readonly DataSet data;
-		private readonly HashSet<string> sessions = new HashSet<string>();
+		/// <summary>Open sessions: the user each acts as, by session id.</summary>
+		private readonly Dictionary<string, string> sessions = new Dictionary<string, string>();
+		private readonly Dictionary<string, string> logonUsers = new Dictionary<string, string>();
+		/// <summary>The keys that GetCryptLogonKey handed out, by the session id its reply carried.</summary>
+		private readonly Dictionary<string, string> logonKeys = new Dictionary<string, string>();
 
-		public RequestService(string prefix, DataSet data)
+		public RequestService(string prefix, DataSet data) : this(data)
+		{
+			listener.Prefixes.Add(prefix);
+		}
+
+		public RequestService(DataSet data)
 		{
 			this.data = data;
-			listener.Prefixes.Add(prefix);
 			foreach (DataTable table in Collections())
 			{
 				if (!table.Columns.Contains(ItemIdColumn))
@@ -86,26 +109,10 @@ namespace IDORequestService
 				Reply(context, 404, "text/plain", "Not found: " + path);
 				return;
 			}
-			IDOResponseEnvelope answer = new IDOResponseEnvelope();
+			IDOResponseEnvelope answer;
 			try
 			{
-				IDORequestEnvelope envelope = IDORequestEnvelope.FromXml(context.Request.InputStream);
-				string sessionID = configServer ? string.Empty : envelope.SessionID ?? string.Empty;
-				foreach (IDORequest request in envelope.Requests)
-				{
-					IDOResponse response;
-					try
-					{
-						lock (data)
-							response = Process(request, configServer, ref sessionID, context.Request.Url);
-					}
-					catch (Exception ex)
-					{
-						response = new IDOResponse(request.RequestType) { ErrorInfo = new IDOResponseErrorInfo(ex.Message) };
-					}
-					answer.Responses.Add(response);
-				}
-				answer.SessionID = sessionID;
+				answer = Process(IDORequestEnvelope.FromXml(context.Request.InputStream), configServer, context.Request.Url);
 			}
 			catch (Exception ex)
 			{
@@ -113,6 +120,32 @@ namespace IDORequestService
 				return;
 			}
 			Reply(context, 200, "text/xml", answer.ToXml());
+		}
+
+		/// <summary>
+		/// Answers each request of the envelope in turn; url is null for a caller in this process,
+		/// which is served both kinds of request.
+		/// </summary>
+		public IDOResponseEnvelope Process(IDORequestEnvelope envelope, bool configServer, Uri url)
+		{
+			IDOResponseEnvelope answer = new IDOResponseEnvelope();
+			string sessionID = configServer ? string.Empty : envelope.SessionID ?? string.Empty;
+			foreach (IDORequest request in envelope.Requests)
+			{
+				IDOResponse response;
+				try
+				{
+					lock (data)
+						response = Process(request, configServer, ref sessionID, url);
+				}
+				catch (Exception ex)
+				{
+					response = new IDOResponse(request.RequestType) { ErrorInfo = new IDOResponseErrorInfo(ex.Message) };
+				}
+				answer.Responses.Add(response);
+			}
+			answer.SessionID = sessionID;
+			return answer;
 		}
 
 		private static void Reply(HttpListenerContext context, int status, string contentType, string text)
@@ -128,25 +161,60 @@ namespace IDORequestService
 		private IDOResponse Process(IDORequest request, bool configServer, ref string sessionID, Uri url)
 		{
 			RequestType type = request.RequestType;
-			if (configServer != (type == RequestType.GetConfigurations))
+			if (url != null && configServer != (type == RequestType.GetConfigurations))
 				throw new Exception(string.Format("{0} is not served at {1}.", type, url.AbsolutePath));
-			if (type == RequestType.GetConfigurations)
-				return new IDOResponse(type, GetConfigurations(url));
-			if (type == RequestType.OpenSession)
+			switch (type)
 			{
-				OpenSessionResponseData opened = OpenSession(OpenSessionRequestData.FromRequestData(request.RequestData));
-				if (opened.LogonSucceeded)
-					sessions.Add(sessionID = Guid.NewGuid().ToString());
-				return new IDOResponse(type, opened);
+				case RequestType.GetConfigurations:
+					return new IDOResponse(type, GetConfigurations(url));
+				case RequestType.GetCryptLogonKey:
+					if (string.IsNullOrEmpty(sessionID))
+						sessionID = Guid.NewGuid().ToString();
+					IDOResponse keyResponse = new IDOResponse(type);
+					keyResponse.ResponseData.Value = logonKeys[sessionID] = Guid.NewGuid().ToString("N");
+					return keyResponse;
+				case RequestType.OpenSession:
+					OpenSessionRequestData logon = OpenSessionRequestData.FromRequestData(request.RequestData);
+					OpenSessionResponseData opened = new OpenSessionResponseData { Result = OpenSession(logon, sessionID) };
+					return new IDOResponse(type, Opened(opened, ref sessionID, logon.UserName));
+				case RequestType.OpenServiceSession:
+					OpenServiceSessionRequestData service = OpenServiceSessionRequestData.FromRequestData(request.RequestData);
+					string key;
+					OpenServiceSessionResponseData serviceOpened = new OpenServiceSessionResponseData
+					{
+						Result = !IsConfiguration(service.ConfigName) ? OpenSessionResult.InvalidConfiguration
+							: logonKeys.TryGetValue(sessionID, out key) && service.AuthenticationToken == Crypto.GenerateMD5Hash(string.Format("{0}|{1}|Service", service.ConfigName, key).ToUpperInvariant())
+							? OpenSessionResult.Success : OpenSessionResult.TokenAuthenticationFailed
+					};
+					return new IDOResponse(type, Opened(serviceOpened, ref sessionID, service.UserName));
 			}
-			if (!sessions.Contains(sessionID))
+			if (!sessions.ContainsKey(sessionID))
 				throw new Exception("The session is not valid; open a session first.");
 			switch (type)
 			{
 				case RequestType.CloseSession:
 					sessions.Remove(sessionID);
+					logonUsers.Remove(sessionID);
 					sessionID = string.Empty;
 					return new IDOResponse(type);
+				case RequestType.HeartbeatPulse:
+					string pulsed = HeartbeatPulseRequestData.FromRequestData(request.RequestData).SessionID;
+					if (!sessions.ContainsKey(pulsed))
+						throw new Exception(string.Format("Session {0} is not open.", pulsed));
+					return new IDOResponse(type, new HeartbeatPulseResponseData { SessionID = pulsed });
+				case RequestType.Impersonate:
+					ImpersonateRequestData impersonate = ImpersonateRequestData.FromRequestData(request.RequestData);
+					ImpersonateResponseData impersonated = new ImpersonateResponseData { ImpersonateResult = Impersonate(impersonate) };
+					if (impersonated.ImpersonateResult == OpenSessionResult.Success)
+						sessions[sessionID] = impersonate.UserName;
+					return new IDOResponse(type, impersonated);
+				case RequestType.EndImpersonation:
+					sessions[sessionID] = logonUsers[sessionID];
+					return new IDOResponse(type);
+				case RequestType.GetRegisteredIDONames:
+					return new IDOResponse(type, new GetIDONamesResponseData { IDONames = Collections().Select(t => t.TableName).ToArray() });
+				case RequestType.GetPropertyInfo:
+					return new IDOResponse(type, GetPropertyInfo(GetPropertyInfoRequestData.FromRequestData(request.RequestData).IDOName));
 				case RequestType.LoadCollection:
 					return new IDOResponse(type, Load(LoadCollectionRequestData.FromRequestData(request.RequestData)));
 				case RequestType.UpdateCollection:
@@ -168,6 +236,9 @@ namespace IDORequestService
 			}
 		}
 
+		/// <summary>
+		/// The configurations; in this process their application URL is empty.
+		/// </summary>
 		private GetConfigurationsResponseData GetConfigurations(Uri url)
 		{
 			GetConfigurationsResponseData configurations = new GetConfigurationsResponseData();
@@ -176,26 +247,100 @@ namespace IDORequestService
 				configurations.Configurations.Add(new ConfigurationInfo
 				{
 					Name = row["Name"].ToString(),
-					AppURL = url.GetLeftPart(UriPartial.Authority) + "/idorequestservice/requestservice.aspx"
+					AppURL = url == null ? string.Empty : url.GetLeftPart(UriPartial.Authority) + "/idorequestservice/requestservice.aspx"
 				});
 			}
 			return configurations;
 		}
 
-		private OpenSessionResponseData OpenSession(OpenSessionRequestData request)
+		private bool IsConfiguration(string name)
 		{
-			OpenSessionResult result = OpenSessionResult.Success;
-			if (!data.Tables["Configurations"].Rows.Cast<DataRow>().Any(r => string.Equals(r["Name"].ToString(), request.ConfigName, StringComparison.OrdinalIgnoreCase)))
-				result = OpenSessionResult.InvalidConfiguration;
-			else if (!data.Tables["Users"].Rows.Cast<DataRow>().Any(r => string.Equals(r["UserName"].ToString(), request.UserName, StringComparison.OrdinalIgnoreCase)
-				&& r["Password"].ToString() == request.Password.Value))
-				result = OpenSessionResult.InvalidCredentials;
-			return new OpenSessionResponseData { Result = result };
+			return data.Tables["Configurations"].Rows.Cast<DataRow>().Any(r => string.Equals(r["Name"].ToString(), name, StringComparison.OrdinalIgnoreCase));
+		}
+
+		/// <summary>
+		/// The password this service holds for the user, or null for an unknown user.
+		/// </summary>
+		private string Password(string user)
+		{
+			DataRow row = data.Tables["Users"].Rows.Cast<DataRow>().FirstOrDefault(r => string.Equals(r["UserName"].ToString(), user, StringComparison.OrdinalIgnoreCase));
+			return row == null ? null : row["Password"].ToString();
+		}
+
+		/// <summary>
+		/// A request with a token comes from a trusted workstation: the token must be the hash of
+		/// its fields and of the session id that GetCryptLogonKey answered. Otherwise the user's
+		/// password is checked.
+		/// </summary>
+		private OpenSessionResult OpenSession(OpenSessionRequestData request, string sessionID)
+		{
+			if (!IsConfiguration(request.ConfigName))
+				return OpenSessionResult.InvalidConfiguration;
+			if (string.IsNullOrEmpty(request.AuthenticationToken))
+				return request.Password.Value == Password(request.UserName) ? OpenSessionResult.Success : OpenSessionResult.InvalidCredentials;
+			string token = string.Format("{0}|{1}|{2}|{3}|{4}|MGClient", request.UserName, request.Workstation, request.ConfigName, request.TrustedClient, MGType.ToInternal(sessionID));
+			return logonKeys.ContainsKey(sessionID) && request.AuthenticationToken == Crypto.GenerateMD5Hash(token.ToUpperInvariant())
+				? OpenSessionResult.Success : OpenSessionResult.TokenAuthenticationFailed;
+		}
+
+		/// <summary>
+		/// Opens a session for a logon that succeeded, under a new id.
+		/// </summary>
+		private OpenServiceSessionResponseData Opened(OpenServiceSessionResponseData opened, ref string sessionID, string user)
+		{
+			logonKeys.Remove(sessionID);
+			if (opened.LogonSucceeded)
+			{
+				sessionID = Guid.NewGuid().ToString();
+				sessions[sessionID] = logonUsers[sessionID] = user;
+				opened.ClientRetryMinutes = ClientRetryMinutes;
+			}
+			return opened;
+		}
+
+		/// <summary>
+		/// The password comes encrypted (Crypto.EncryptWithPassword) under the phrase that the
+		/// client builds from the password and the user; it is decrypted with the phrase built from
+		/// the password held for the user.
+		/// </summary>
+		private OpenSessionResult Impersonate(ImpersonateRequestData request)
+		{
+			string password = Password(request.UserName);
+			if (password == null)
+				return OpenSessionResult.InvalidCredentials;
+			string given = request.Password.Value;
+			if (request.Password.Encrypted)
+			{
+				try
+				{
+					given = Decrypt(given, string.Format("Impersonate:{0}:{1}", password, request.UserName.ToUpper()));
+				}
+				catch (Exception)
+				{
+					return OpenSessionResult.InvalidCredentials;
+				}
+			}
+			return given == password ? OpenSessionResult.Success : OpenSessionResult.InvalidCredentials;
+		}
+
+		/// <summary>
+		/// Undoes Crypto.EncryptWithPassword: salt (16 bytes) and IV (16 bytes) lead the cipher text.
+		/// </summary>
+		private static string Decrypt(string text, string password)
+		{
+			byte[] all = Convert.FromBase64String(text);
+			using (Rfc2898DeriveBytes key = new Rfc2898DeriveBytes(password, all.Take(16).ToArray(), 10000))
+			using (Aes aes = Aes.Create())
+			{
+				aes.Key = key.GetBytes(32);
+				aes.IV = all.Skip(16).Take(16).ToArray();
+				return Encoding.UTF8.GetString(aes.CreateDecryptor().TransformFinalBlock(all, 32, all.Length - 32));
+			}
 		}
 
 		private IEnumerable<DataTable> Collections()
 		{
-			return data.Tables.Cast<DataTable>().Where(t => t.TableName != "Users" && t.TableName != "Configurations");
+			return data.Tables.Cast<DataTable>().Where(t => !NotCollections.Contains(t.TableName));
 		}
 
 		private DataTable Collection(string name)
@@ -277,6 +422,30 @@ namespace IDORequestService
 			}
 		}
 
+		/// <summary>
+		/// The collection's properties, with the facts of its IdoProperties rows.
+		/// </summary>
+		private GetPropertyInfoResponseData GetPropertyInfo(string name)
+		{
+			GetPropertyInfoResponseData response = new GetPropertyInfoResponseData { IDOName = name };
+			string collection = Collection(name).TableName;
+			foreach (DataRow row in MetadataCollection("IdoProperties").Rows)
+			{
+				if (row["CollectionName"].ToString() != collection)
+					continue;
+				PropertyInfo property = new PropertyInfo { Name = row["PropertyName"].ToString(), Key = (int)row["IsKey"] };
+				property.Metadata.SetItem(PropertyMDItem.DataType, row["EffectiveDataType"].ToString());
+				if ((int)row["EffectiveIsReadOnly"] != 0)
+					property.Metadata.SetItem(PropertyMDItem.ReadOnly, null);
+				if ((int)row["EffectiveIsRequired"] != 0)
+					property.Metadata.SetItem(PropertyMDItem.Required, null);
+				if (row["EffectiveDefaultValue"].ToString() != string.Empty)
+					property.Metadata.SetItem(PropertyMDItem.DefaultValue, row["EffectiveDefaultValue"].ToString());
+				response.Properties.Add(property);
+			}
+			return response;
+		}
+
 		private LoadCollectionResponseData Load(LoadCollectionRequestData request)
 		{
 			DataTable table = MetadataCollection(request.IDOName) ?? Collection(request.IDOName);
@@ -286,11 +455,24 @@ namespace IDORequestService
 				if (!table.Columns.Contains(property) || property == ItemIdColumn)
 					throw new Exception(string.Format("Property {0} does not exist in collection {1}.", property, request.IDOName));
 			}
-			if (request.HasCustomLoadMethod && !string.IsNullOrEmpty(request.CustomLoadMethod.Name))
-				throw new Exception(string.Format("Custom load method {0} is not supported by this service.", request.CustomLoadMethod.Name));
-			DataRow[] rows = table.Select(request.Filter ?? string.Empty, request.OrderBy ?? string.Empty);
+			IEnumerable<DataRow> rows = table.Select(request.Filter ?? string.Empty, request.OrderBy ?? string.Empty);
 			LoadCollectionResponseData response = new LoadCollectionResponseData(request);
-			foreach (DataRow row in request.RecordCap > 0 ? rows.Take(request.RecordCap) : rows)
+			CustomLoadMethod method = request.HasCustomLoadMethod && !string.IsNullOrEmpty(request.CustomLoadMethod.Name) ? request.CustomLoadMethod : null;
+			if (method != null)
+			{
+				if (table.TableName != "SLItemwhses" || !string.Equals(method.Name, "LoadWhse", StringComparison.OrdinalIgnoreCase))
+					throw new Exception(string.Format("Custom load method {0} is not supported by this service.", method.Name));
+				if (method.Parameters.Count != 2)
+					throw new Exception("LoadWhse takes Whse and RowCount.");
+				rows = rows.Where(r => r["Whse"].ToString() == method.Parameters[0].Value);
+			}
+			List<DataRow> loaded = (request.RecordCap > 0 ? rows.Take(request.RecordCap) : rows).ToList();
+			if (method != null)
+			{
+				method.Parameters[1].Value = MGType.ToInternal(loaded.Count);
+				response.CustomLoadMethod = method;
+			}
+			foreach (DataRow row in loaded)
 			{
 				response.AddNewItem(properties.Select(p => (object)MGType.ToInternal(row[p])).ToArray());
 				response.Items[response.Items.Count - 1].ItemID = table.Columns.Contains(ItemIdColumn) ? row[ItemIdColumn].ToString() : string.Empty;
@@ -389,8 +571,11 @@ namespace IDORequestService
 
 		private InvokeResponseData Invoke(InvokeRequestData request)
 		{
-			if (!string.Equals(request.IDOName, "SLItemwhses", StringComparison.OrdinalIgnoreCase) || !string.Equals(request.MethodName, "AddQtyOnHand", StringComparison.OrdinalIgnoreCase))
-				throw new Exception(string.Format("Method {0}.{1} is not supported by this service.", request.IDOName, request.MethodName));
+			string method = request.IDOName + "." + request.MethodName;
+			if (string.Equals(method, "ExternalDataStores.FetchDataStoreEntrySp", StringComparison.OrdinalIgnoreCase))
+				return FetchDataStoreEntry(request);
+			if (!string.Equals(method, "SLItemwhses.AddQtyOnHand", StringComparison.OrdinalIgnoreCase))
+				throw new Exception(string.Format("Method {0} is not supported by this service.", method));
 			if (request.Parameters.Count != 4)
 				throw new Exception("AddQtyOnHand takes Item, Whse, Qty and NewQtyOnHand.");
 			DataTable table = Collection("SLItemwhses");
@@ -402,6 +587,20 @@ namespace IDORequestService
 			data.AcceptChanges();
 			InvokeResponseData response = new InvokeResponseData(request) { ReturnValue = "0" };
 			response.Parameters[3].Value = MGType.ToInternal(row["QtyOnHand"]);
+			return response;
+		}
+
+		private InvokeResponseData FetchDataStoreEntry(InvokeRequestData request)
+		{
+			if (request.Parameters.Count != 3)
+				throw new Exception("FetchDataStoreEntrySp takes AccessKey, Entry and Infobar.");
+			string accessKey = request.Parameters[0].Value;
+			DataRow row = data.Tables["ExternalDataStores"].Rows.Cast<DataRow>().FirstOrDefault(r => r["AccessKey"].ToString() == accessKey);
+			InvokeResponseData response = new InvokeResponseData(request) { ReturnValue = row == null ? "16" : "0" };
+			if (row == null)
+				response.Parameters[2].Value = string.Format("No data store entry is held for access key {0}.", accessKey);
+			else
+				response.Parameters[1].Value = row["Entry"].ToString();
 			return response;
 		}
 	}

@@ -101,6 +101,16 @@ namespace CSharpTests
 		}
 
 		[Fact]
+		public void CustomLoadMethodHandsBackItsByReferenceArguments()
+		{
+			string[] args = { "MAIN", "" };
+			DataTable main = ido.Load("SLItemwhses", "Item,Whse", "Item <> 'PUMP-1'", "Item", "LoadWhse", ref args, 2);
+
+			Assert.Equal(new[] { "BOLT-10", "GEAR-20" }, main.Rows.Cast<DataRow>().Select(r => r["Item"]).ToArray());
+			Assert.Equal("2", args[1]);
+		}
+
+		[Fact]
 		public void WrongPasswordEndsInTheOpenSessionError()
 		{
 			Adapter intruder = new Adapter(service.Host, "", false, "sa", "wrong", "DEMO");
