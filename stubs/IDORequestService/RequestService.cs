@@ -95,8 +95,13 @@ namespace IDORequestService
 			}) { IsBackground = true }.Start();
 		}
 
+		/// <summary>
+		/// Stops first: under Mono, Close alone leaves IsListening true, and the listening thread
+		/// would spin on the closed listener.
+		/// </summary>
 		public void Dispose()
 		{
+			listener.Stop();
 			listener.Close();
 		}
 
