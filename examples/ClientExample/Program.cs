@@ -1,13 +1,16 @@
 // Example: the IDO client (006) against a running IDO request service (the stand-in by default)
 // over HTTP, and over IPC through the in-process request processor beside it: collection names,
-// property info, a data table loaded, changed, saved and read back, impersonation, a trusted
-// open by configuration, data store entries and the configurations.
+// property info, a data table loaded, changed, saved and read back, impersonation, forms, strings,
+// validators and explorer nodes saved and read back, a trusted open by configuration, data store
+// entries and the configurations.
 // Usage: ClientExample.exe [service URL] [user] [password] [configuration]
 using System;
 using System.Data;
 using System.Linq;
+using Dorsatix.FormServer.Protocol;
 using Dorsatix.IDO;
 using Dorsatix.IDO.Protocol;
+using Dorsatix.WinStudio.Enums;
 
 namespace ClientExample
 {
@@ -38,6 +41,27 @@ namespace ClientExample
 				client.EndImpersonation();
 				Console.WriteLine("Impersonate(clerk, wrong): " + client.Impersonate("clerk", "wrong"));
 				Console.WriteLine("OpenServiceSession({0}) from this example: {1}", config, client.OpenServiceSession(config).Result);
+
+				IFormsMetadata forms = client.FormsMetadata;
+				Console.WriteLine("SaveForm(Items): " + forms.SaveForm(new SaveFormRequestData { TheForm = new FormDef { Name = "Items", Caption = "Items on hand" } }).Success);
+				foreach (FormDef held in forms.GetFormHierarchyDetails(new GetFormHierarchyDetailsRequestData()).HierarchyDetails.Forms)
+					Console.WriteLine("  held at the default scope: {0} ({1})", held.Name, held.Caption);
+				FormDef form = forms.LoadForm("Items", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "", FormLoadOptions.None).Form;
+				Console.WriteLine("LoadForm(Items): {0} ({1})", form.Name, form.Caption);
+
+				SaveGlobalObjectsRequestData globals = new SaveGlobalObjectsRequestData { StringTableName = "Default" };
+				globals.Strings.Add(new StringDef { Name = "sItems", Value = "Items on hand" });
+				globals.Validators.Add(new ValidatorDef { Name = "ItemExists" });
+				forms.SaveGlobalObjects(globals);
+				Console.WriteLine("LoadString(sItems): " + forms.LoadString("sItems", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "Default").Value);
+				Console.WriteLine("LoadValidator(ItemExists): " + forms.LoadValidator("ItemExists", ScopeTypes.ZENBEDOR_DEFAULT, "", "").Name);
+				Console.WriteLine("LoadString(sNone) is null: " + (forms.LoadString("sNone", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "Default") == null));
+
+				SaveExplorerRequestData explorer = new SaveExplorerRequestData { UserName = user };
+				explorer.Nodes.Add(new ExplorerNodeDef { Name = "Inventory" });
+				explorer.Nodes.Add(new ExplorerNodeDef { Name = "Purchasing" });
+				forms.SaveExplorer(explorer);
+				Console.WriteLine("LoadExplorer({0}): {1}", user, string.Join(", ", forms.LoadExplorer(new LoadExplorerRequestData { UserName = user }).Nodes.Select(n => n.Name)));
 			}
 
 			using (Client trusted = new Client(url, IDOProtocol.Http))

@@ -23,6 +23,8 @@
 // same for OpenServiceSession with its service token. Impersonate checks the user's password,
 // which comes encrypted under a phrase built from that password and the user.
 //
+// The form requests are answered from what the form saves kept (FormServer.cs).
+//
 // RequestService serves HTTP; Process(envelope, null) serves a caller in the same process.
 using System;
 using System.Collections.Generic;
@@ -34,11 +36,12 @@ using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
 using Dorsatix.Core.Common;
+using Dorsatix.FormServer.Protocol;
 using Dorsatix.IDO.Protocol;
 
 namespace IDORequestService
 {
-	public class RequestService : IDisposable
+	public partial class RequestService : IDisposable
 	{
 		private const string ItemIdColumn = "_ItemId";
 		private const int ClientRetryMinutes = 1;
@@ -220,6 +223,28 @@ namespace IDORequestService
 					return new IDOResponse(type, new GetIDONamesResponseData { IDONames = Collections().Select(t => t.TableName).ToArray() });
 				case RequestType.GetPropertyInfo:
 					return new IDOResponse(type, GetPropertyInfo(GetPropertyInfoRequestData.FromRequestData(request.RequestData).IDOName));
+				case RequestType.SaveForm:
+					return new IDOResponse(type, SaveForm(SaveFormRequestData.FromRequestData(request.RequestData)));
+				case RequestType.LoadForm:
+					return new IDOResponse(type, LoadForm(LoadFormRequestData.FromRequestData(request.RequestData)));
+				case RequestType.GetFormHierarchy:
+					return new IDOResponse(type, GetFormHierarchy(GetFormHierarchyRequestData.FromRequestData(request.RequestData)));
+				case RequestType.GetFormHierarchyDetails:
+					return new IDOResponse(type, GetFormHierarchyDetails(GetFormHierarchyDetailsRequestData.FromRequestData(request.RequestData)));
+				case RequestType.SaveGlobalObjects:
+					return new IDOResponse(type, SaveGlobalObjects(SaveGlobalObjectsRequestData.FromRequestData(request.RequestData)));
+				case RequestType.LoadGlobalObjects:
+					return new IDOResponse(type, LoadGlobalObjects(LoadGlobalObjectsRequestData.FromRequestData(request.RequestData)));
+				case RequestType.SaveExplorer:
+					SaveExplorerRequestData explorer = SaveExplorerRequestData.FromRequestData(request.RequestData);
+					explorers[explorer.UserName] = explorer.Nodes;
+					return new IDOResponse(type, new SaveExplorerResponseData { Nodes = explorer.Nodes });
+				case RequestType.LoadExplorer:
+					List<ExplorerNodeDef> nodes;
+					explorers.TryGetValue(LoadExplorerRequestData.FromRequestData(request.RequestData).UserName, out nodes);
+					return new IDOResponse(type, new LoadExplorerResponseData { Nodes = nodes, Success = true });
+				case RequestType.SaveRuntimeFormChange:
+					return new IDOResponse(type, SaveRuntimeFormChange(SaveRuntimeFormChangeRequestData.FromRequestData(request.RequestData)));
 				case RequestType.LoadCollection:
 					return new IDOResponse(type, Load(LoadCollectionRequestData.FromRequestData(request.RequestData)));
 				case RequestType.UpdateCollection:

@@ -2,8 +2,10 @@ using System;
 using System.Data;
 using System.Linq;
 using Dorsatix.Core.Common;
+using Dorsatix.FormServer.Protocol;
 using Dorsatix.IDO;
 using Dorsatix.IDO.Protocol;
+using Dorsatix.WinStudio.Enums;
 using Xunit;
 
 namespace CSharpTests
@@ -93,6 +95,72 @@ namespace CSharpTests
 			{
 				Assert.True(client.OpenSession("sa", "demo", "DEMO").LogonSucceeded);
 				Assert.Equal(4, client.LoadCollection("SLItems", "Item", "", "Item", 0).Items.Count);
+			}
+		}
+
+		[Fact]
+		public void FormsLoadAtTheirScopeOrTheDefaultAndAFormNotHeldIsRefused()
+		{
+			using (Client client = Open())
+			{
+				IFormsMetadata forms = client.FormsMetadata;
+				SaveFormRequestData mine = new SaveFormRequestData { TheForm = new FormDef { Name = "Items", Caption = "Mine" } };
+				mine.ScopeInfo.ScopeType = ScopeTypes.USER;
+				mine.ScopeInfo.UserName = "sa";
+				Assert.Equal("Items", forms.SaveForm(mine).FormName);
+				forms.SaveForm(new SaveFormRequestData { TheForm = new FormDef { Name = "Items", Caption = "Everyone's" } });
+				forms.SaveForm(new SaveFormRequestData { TheForm = new FormDef { Name = "Orders" } });
+
+				Assert.Equal("Mine", forms.LoadForm("Items", ScopeTypes.USER, "", "sa", "", FormLoadOptions.None).Form.Caption);
+				Assert.Equal("Everyone's", forms.LoadForm("Items", ScopeTypes.USER, "", "clerk", "", FormLoadOptions.None).Form.Caption);
+				Assert.Throws<MGException>(() => forms.LoadForm("Orders", ScopeTypes.USER, "", "sa", "", FormLoadOptions.ExactScopeMatch));
+				Assert.Equal(new[] { "USER", "ZENBEDOR_DEFAULT" }, forms.GetFormHierarchy(new GetFormHierarchyRequestData { FormName = "Items" }).HierarchyMap.Scopes.Select(x => x.ScopeType.ToString()));
+				Assert.Equal(new[] { "Items", "Orders" }, forms.GetFormHierarchyDetails(new GetFormHierarchyDetailsRequestData()).HierarchyDetails.Forms.Select(f => f.Name));
+
+				forms.SaveForm(new SaveFormRequestData { TheForm = new FormDef { Name = "Orders" }, Delete = true });
+				Assert.Contains("Orders", Assert.Throws<MGException>(() => forms.LoadForm("Orders", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "", FormLoadOptions.None)).Message);
+			}
+		}
+
+		[Fact]
+		public void StringsAndValidatorsLoadByNameAndMissingStringsAreListed()
+		{
+			using (Client client = Open())
+			{
+				IFormsMetadata forms = client.FormsMetadata;
+				SaveGlobalObjectsRequestData globals = new SaveGlobalObjectsRequestData { StringTableName = "Default" };
+				globals.Strings.Add(new StringDef { Name = "sItems", Value = "Items" });
+				globals.Validators.Add(new ValidatorDef { Name = "ItemExists" });
+				forms.SaveGlobalObjects(globals);
+
+				Assert.Equal("Items", forms.LoadString("sItems", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "Default").Value);
+				Assert.Null(forms.LoadString("sItems", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "Other"));
+				Assert.Equal("ItemExists", forms.LoadValidator("ItemExists", ScopeTypes.ZENBEDOR_DEFAULT, "", "").Name);
+				Assert.Null(forms.LoadValidator("ItemExists", ScopeTypes.GROUP, "Buyers", ""));
+				LoadGlobalObjectsRequestData load = new LoadGlobalObjectsRequestData { StringTableName = "Default", Strings = { "sItems", "sNone" } };
+				Assert.Equal(new[] { "sNone" }, forms.LoadGlobalObjects(load).NoExistStringNames);
+			}
+		}
+
+		[Fact]
+		public void ExplorerNodesRoundTripPerUserAndRuntimeChangesDeleteOnce()
+		{
+			using (Client client = Open())
+			{
+				IFormsMetadata forms = client.FormsMetadata;
+				SaveExplorerRequestData explorer = new SaveExplorerRequestData { UserName = "sa", Nodes = { new ExplorerNodeDef { Name = "Inventory" }, new ExplorerNodeDef { Name = "Purchasing" } } };
+				forms.SaveExplorer(explorer);
+				LoadExplorerResponseData loaded = forms.LoadExplorer(new LoadExplorerRequestData { UserName = "sa" });
+				Assert.True(loaded.Success);
+				Assert.Equal(new[] { "Inventory", "Purchasing" }, loaded.Nodes.Select(n => n.Name));
+				Assert.Empty(forms.LoadExplorer(new LoadExplorerRequestData { UserName = "clerk" }).Nodes);
+
+				RuntimeFormChange change = new RuntimeFormChange { FormName = "Items" };
+				Assert.True(forms.SaveRuntimeFormChanges(new SaveRuntimeFormChangeRequestData { RuntimeChange = change }).Success);
+				Assert.True(forms.SaveRuntimeFormChanges(new SaveRuntimeFormChangeRequestData { RuntimeChange = change, DeleteChange = true }).Success);
+				SaveRuntimeFormChangeResponseData again = forms.SaveRuntimeFormChanges(new SaveRuntimeFormChangeRequestData { RuntimeChange = change, DeleteChange = true });
+				Assert.False(again.Success);
+				Assert.Contains("Items", again.ErrorMessage);
 			}
 		}
 	}

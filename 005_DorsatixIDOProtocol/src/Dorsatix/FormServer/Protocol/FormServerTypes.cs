@@ -1,10 +1,12 @@
 using System;
+using System.Collections.Generic;
+using System.Xml.Serialization;
 using Dorsatix.WinStudio.Enums;
 
 namespace Dorsatix.FormServer.Protocol
 {
-	// Form server definitions that the protocol's form and global-object messages carry. No job
-	// of this project loads or saves forms, so they hold no members beyond those called.
+	// Form server definitions that the protocol's form and global-object messages carry, with
+	// only the members that the client's forms metadata calls need.
 
 	/// <summary>
 	/// The customization scope a form request applies to.
@@ -30,11 +32,30 @@ namespace Dorsatix.FormServer.Protocol
 		Delete = 4
 	}
 
-	public class StringDef { }
-	public class ValidatorDef { }
+	public class StringDef
+	{
+		[XmlAttribute]
+		public string Name { get; set; }
+
+		[XmlText]
+		public string Value { get; set; }
+	}
+
+	public class ValidatorDef
+	{
+		[XmlAttribute]
+		public string Name { get; set; }
+	}
+
 	public class CompBaseDef { }
 	public class VariableDef { }
-	public class ExplorerNodeDef { }
+
+	public class ExplorerNodeDef
+	{
+		[XmlAttribute]
+		public string Name { get; set; }
+	}
+
 	public class ImageDef { }
 	public class ThemeDef { }
 	public class ScriptDef { }
@@ -44,8 +65,37 @@ namespace Dorsatix.FormServer.Protocol
 	public class DeviceTypeDef { }
 	public class WebAssetDef { }
 	public class UserControlAssemblyDef { }
-	public class FormDef { }
-	public class FormHierarchyMap { }
-	public class FormHierarchyDetails { }
-	public class RuntimeFormChange { }
+
+	public class FormDef
+	{
+		[XmlAttribute]
+		public string Name { get; set; }
+
+		[XmlAttribute]
+		public string Caption { get; set; }
+	}
+
+	/// <summary>
+	/// The scopes at which a form is held.
+	/// </summary>
+	public class FormHierarchyMap
+	{
+		[XmlArrayItem("Scope")]
+		public List<ScopeInfo> Scopes { get; set; } = new List<ScopeInfo>();
+	}
+
+	/// <summary>
+	/// The name and caption of each form held.
+	/// </summary>
+	public class FormHierarchyDetails
+	{
+		[XmlArrayItem("Form")]
+		public List<FormDef> Forms { get; set; } = new List<FormDef>();
+	}
+
+	public class RuntimeFormChange
+	{
+		[XmlAttribute]
+		public string FormName { get; set; }
+	}
 }
