@@ -115,7 +115,7 @@ namespace Dorsatix.IDO.Protocol
       {
         // IsModified is also true for deleted rows that were loaded, so those are included. A row
         // that was added and then deleted is left out, because it never existed on the server.
-        if (rowState.IsModified || rowState.IsDeleted)
+        if (rowState.IsModified)
         {
           IDOUpdateItem idoUpdate = new IDOUpdateItem();
           // ItemNumber is the row's current position. RefreshFrom maps the response back by this

@@ -134,7 +134,9 @@ namespace Dorsatix.IDO.Protocol
             }
             set
             {
-                foreach (XmlElement ele in value)
+                // Under Mono the serializer first hands this setter a null, because the base class
+                // has a catch-all attributes property.
+                foreach (XmlElement ele in value ?? new XmlElement[0])
                 {
                     // Each element is re-read through its outer XML. Modules are appended after
                     // any that already exist.

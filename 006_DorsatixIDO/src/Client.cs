@@ -22,7 +22,7 @@ namespace Dorsatix.IDO
   /// <summary>
   /// This is the primary class for communicating with the IDO Request Service.
   /// </summary>
-  public class Client : IDOUpdateCommands, IDisposable, IFormsMetadata
+  public class Client : IDOUpdateCommands, IIDOCommands, IDisposable, IFormsMetadata
   {
     public Client() : this(String.Empty, IDOProtocol.Ipc) { }
     public Client(string serverSpec, IDOProtocol protocol) : this(serverSpec, protocol, String.Empty) { }

@@ -459,19 +459,19 @@ namespace Integral.IDO
                                 item.Properties.Add(column.ColumnName, parentTable.Rows[n][column, DataRowVersion.Original].ToString(), true);
                             }
                         }
-                        else if (parentTable.Rows[n].RowState == DataRowState.Modified)
+                        else
                         {
 
                             if (parentTable.Rows[n].IsNull(column) == false)
                             {
-                                item.Properties.Add(column.ColumnName, parentTable.Rows[n][column].ToString(), Tools.GetIsModified(column));
+                                item.Properties.Add(column.ColumnName, parentTable.Rows[n][column].ToString(), parentTable.Rows[n].RowState == DataRowState.Modified && Tools.GetIsModified(column));
                             }
                         }
                     }
 
                     foreach (DataRelation rel in parentTable.ChildRelations)
                     {
-                        var rows = parentTable.Rows[n].GetChildRows(rel);
+                        var rows = ChildRows(parentTable.Rows[n], rel);
 
                         if (rows != null && rows.Length > 0)
                         {
@@ -1198,6 +1198,18 @@ namespace Integral.IDO
         #region [ NESTED UPDATE COLS ]
 
         /// <summary>
+        /// The parent's child rows along the relation, deleted ones included: those are found
+        /// through the original values, as are the children of a deleted parent.
+        /// </summary>
+        private static DataRow[] ChildRows(DataRow parent, DataRelation rel)
+        {
+            IEnumerable<DataRow> rows = parent.RowState == DataRowState.Deleted ? new DataRow[0] : parent.GetChildRows(rel);
+            if (parent.HasVersion(DataRowVersion.Original))
+                rows = rows.Union(parent.GetChildRows(rel, DataRowVersion.Original));
+            return rows.ToArray();
+        }
+
+        /// <summary>
         /// Builds the nested request for the children of one parent row along one relation. The
         /// child table name is used as the IDO name.
         /// </summary>
@@ -1205,7 +1217,7 @@ namespace Integral.IDO
         {
             try
             {
-                var rows = parentDR.GetChildRows(rel);
+                var rows = ChildRows(parentDR, rel);
 
                 // A parent with no child rows yields null instead of an empty request.
                 if (rows == null || rows.Length == 0)
@@ -1281,7 +1293,7 @@ namespace Integral.IDO
                     {
                         rel = relIn; 
 
-                        if (rows[n].GetChildRows(rel) != null)
+                        if (ChildRows(rows[n], rel) != null)
                         {
                             item.AddNestedUpdate(AddChildUpdateCollections(rows[n], rel));
                         }

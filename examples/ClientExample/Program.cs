@@ -1,8 +1,9 @@
 // Example: the IDO client (006) against a running IDO request service (the stand-in by default)
 // over HTTP, and over IPC through the in-process request processor beside it: collection names,
-// property info, a data table loaded, changed, saved and read back, impersonation, forms, strings,
-// validators and explorer nodes saved and read back, a trusted open by configuration, data store
-// entries and the configurations.
+// property info, a data table loaded, changed, saved and read back, an IDODataSet's changes saved
+// and read back, impersonation, forms, strings, validators and explorer nodes saved and read back,
+// a trusted open by configuration, data store entries and the configurations. It changes the
+// stand-in's data: start the stand-in afresh before running it again.
 // Usage: ClientExample.exe [service URL] [user] [password] [configuration]
 using System;
 using System.Data;
@@ -36,6 +37,23 @@ namespace ClientExample
 				whse.Rows[0]["QtyOnHand"] = (decimal)whse.Rows[0]["QtyOnHand"] + 1m;
 				client.SaveDataTable(whse);
 				Print("Saved QtyOnHand + 1 on " + whse.Rows[0]["Item"] + ", read back", client.LoadDataTable(load));
+
+				IDODataSet whses = new IDODataSet(client);
+				whses.Load("SLItemwhses", "Item,Whse,QtyOnHand", "Whse = 'MAIN'", "Item");
+				string changed = whses.GetProperty(1, "Item"), deleted = whses.GetProperty(2, "Item");
+				whses.SetProperty(1, "QtyOnHand", whses.GetProperty<decimal>(1, "QtyOnHand") + 1m);
+				whses.MarkDeleted(2);
+				foreach (string item in new[] { "BOLT-10", "GEAR-20" })
+				{
+					int added = whses.AddNew();
+					whses.SetProperty(added, "Item", item);
+					whses.SetProperty(added, "Whse", "WEST");
+					whses.SetProperty(added, "QtyOnHand", 5m);
+				}
+				whses.MarkDeleted(whses.Count - 1);
+				whses.SaveChanges();
+				Print("IDODataSet: " + changed + " MAIN + 1, " + deleted + " MAIN deleted, BOLT-10 WEST added, GEAR-20 WEST added and deleted; saved and read back",
+					client.LoadDataTable(new LoadCollectionRequestData { IDOName = "SLItemwhses", PropertyList = new PropertyList("Item,Whse,QtyOnHand"), OrderBy = "Whse, Item" }));
 
 				Console.WriteLine("Impersonate(clerk, count): " + client.Impersonate("clerk", "count"));
 				client.EndImpersonation();

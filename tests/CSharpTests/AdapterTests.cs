@@ -87,6 +87,32 @@ namespace CSharpTests
 			Assert.Equal("NUT-10", ds.Tables["SLItemwhses"].Rows[0]["Item"]);
 		}
 
+		private DataSet ItemWithWhses(string item)
+		{
+			DataSet ds = new DataSet("SLItems");
+			ds.Tables.Add(ido.Load("SLItems", "Item,Description", "Item = '" + item + "'"));
+			ds.Tables.Add(ido.Load("SLItemwhses", "Item,Whse,QtyOnHand", "Item = '" + item + "'"));
+			ds.Relations.Add(ds.Tables["SLItems"].Columns["Item"], ds.Tables["SLItemwhses"].Columns["Item"]);
+			return ds;
+		}
+
+		[Fact]
+		public void SaveDataSetDeletesAChildUnderAnUnchangedParentAndAParentWithItsChildren()
+		{
+			DataSet gear = ItemWithWhses("GEAR-20");
+			gear.Tables["SLItemwhses"].Rows[0].Delete();
+			ido.Save(ref gear);
+			Assert.Equal("", ido.GetScalar("SLItemwhses", "Whse", "Item = 'GEAR-20'"));
+			Assert.Equal("Spur gear 20T", ido.GetScalar("SLItems", "Description", "Item = 'GEAR-20'"));
+
+			DataSet pump = ItemWithWhses("PUMP-1");
+			pump.Tables["SLItems"].Rows[0].Delete();
+			Assert.Equal(DataRowState.Deleted, pump.Tables["SLItemwhses"].Rows[0].RowState);
+			ido.Save(ref pump);
+			Assert.Equal("", ido.GetScalar("SLItems", "Item", "Item = 'PUMP-1'"));
+			Assert.Equal("", ido.GetScalar("SLItemwhses", "Whse", "Item = 'PUMP-1'"));
+		}
+
 		[Fact]
 		public void ExecReturnsByReferenceValuesAndRefusesOtherMethods()
 		{

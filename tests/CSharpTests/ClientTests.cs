@@ -50,6 +50,33 @@ namespace CSharpTests
 		}
 
 		[Fact]
+		public void IDODataSetSavesExactlyItsChangesThroughTheClient()
+		{
+			using (Client client = Open())
+			{
+				IDODataSet whses = new IDODataSet(client);
+				Assert.Equal(4, whses.Load("SLItemwhses", "Item,Whse,QtyOnHand", "Whse = 'MAIN'", "Item"));
+				whses.SetProperty(1, "QtyOnHand", 13m);
+				whses.MarkDeleted(3);
+				int added = whses.AddNew();
+				whses.SetProperty(added, "Item", "BOLT-10");
+				whses.SetProperty(added, "Whse", "EAST");
+				whses.SetProperty(added, "QtyOnHand", 5m);
+				int dropped = whses.AddNew();
+				whses.SetProperty(dropped, "Item", "GEAR-20");
+				whses.SetProperty(dropped, "Whse", "EAST");
+				whses.MarkDeleted(dropped);
+				Assert.Equal(new[] { UpdateAction.Update, UpdateAction.Delete, UpdateAction.Insert }, whses.CreateUpdateRequest().Items.Select(i => i.Action).ToArray());
+
+				whses.SaveChanges();
+
+				Assert.Equal(4, whses.Count);
+				DataTable read = client.LoadDataTable(new LoadCollectionRequestData { IDOName = "SLItemwhses", PropertyList = new PropertyList("Item,Whse,QtyOnHand"), OrderBy = "Whse, Item" });
+				Assert.Equal(new[] { "BOLT-10 EAST 5", "BOLT-10 MAIN 400", "GEAR-20 MAIN 13", "PUMP-1 MAIN 3" }, read.Rows.Cast<DataRow>().Select(r => string.Join(" ", r.ItemArray)));
+			}
+		}
+
+		[Fact]
 		public void ImpersonationNeedsTheUsersPassword()
 		{
 			using (Client client = Open())

@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using System.Linq;
+using Dorsatix.Core;
 using Dorsatix.Core.Common;
 using Dorsatix.IDO.Protocol;
 using Xunit;
@@ -142,6 +143,83 @@ namespace CSharpTests
 			Assert.Equal(7, MGType.FromInternal("", 7));
 			Assert.Equal(7, MGType.FromInternal("x", 7));
 			Assert.Equal("1.5", MGType.ToInternal(1.5m));
+		}
+
+		[Fact]
+		public void LicensedModulesReadBackFromTheirXml()
+		{
+			LicensedModulesResponseData modules = new LicensedModulesResponseData();
+			modules.Add(new LicensedModule("Inventory"));
+			modules.Add(new LicensedModule("Purchasing"));
+
+			LicensedModulesResponseData read = LicensedModulesResponseData.FromXml(modules.ToXml());
+			Assert.Equal(new[] { "Inventory", "Purchasing" }, Enumerable.Range(0, read.Count).Select(i => read[i].Name));
+			Assert.Equal(0, LicensedModulesResponseData.FromXml("<Modules />").Count);
+		}
+
+		[Fact]
+		public void ValidatorsParseAndFormatForTheClient()
+		{
+			ValidatorList validators = ValidatorList.Parse("INCOLLECTION(IDO(SLItems)PROPERTY(Item)SETP(Desc=Description)ERRORMSG(No item)) UNKNOWN(x) "
+				+ "IDOMETHOD(SLItems.Check(PARMS(VAR P(Item),RVAR 5,MESSAGE))) ININLINELIST(SETPROPFROMINLINE(Desc=2))");
+
+			Assert.Equal(3, validators.Count);
+			InCollectionValidator inCollection = Assert.IsType<InCollectionValidator>(validators[0]);
+			Assert.Equal("No item", inCollection.ErrorMessage);
+			Assert.Equal("SLItems(PROPERTY(Item)SETP(row.Desc=Description)ERRORMSG(No item))", inCollection.FormatClientDef("row."));
+			Assert.Equal("SLItems.Check(PARMS(VAR P(row.Item),RVAR 5,MESSAGE))", validators[1].FormatClientDef("row."));
+			Assert.Equal("SETPROPFROMINLINE(row.Desc=2)", validators[2].FormatClientDef("row."));
+			Assert.Equal(validators.ToString(), ValidatorList.Parse(validators.ToString()).ToString());
+		}
+
+		[Fact]
+		public void InlineListFindsValuesInItsValueColumn()
+		{
+			InlineList list = InlineList.Parse("ENTRIES(M\\Manufactured,P\\Purchased) DISPLAY(2, 1) VALUE(1)");
+
+			Assert.Equal(2, list.RowCount);
+			Assert.Equal(2, list.ColCount);
+			Assert.Equal(new[] { 2, 1 }, list.DisplayIndex);
+			Assert.Equal(1, list.FindValue("P"));
+			Assert.Equal(-1, list.FindValue("Purchased"));
+			Assert.Equal(list, InlineList.Parse(list.ToString()));
+			Assert.Equal(0, InlineList.Parse("ENTRIES(a\\b) VALUE(2)").FindValue("b"));
+		}
+
+		[Fact]
+		public void PayloadFactoryGivesTypedPayloads()
+		{
+			ImpersonateRequestData impersonate = new ImpersonateRequestData { UserName = "clerk" };
+			PayloadBase request = PayloadFactory.CreateRequestPayload(RequestType.Impersonate, new IDORequest(RequestType.Impersonate, impersonate).RequestData);
+			Assert.Equal("clerk", Assert.IsType<ImpersonateRequestData>(request).UserName);
+			Assert.Null(PayloadFactory.CreateRequestPayload(RequestType.HeartbeatPulse, new IDORequest(RequestType.HeartbeatPulse, new HeartbeatPulseRequestData("S1")).RequestData));
+
+			PayloadBase response = PayloadFactory.CreateResponsePayload(RequestType.GetRegisteredIDONames, new IDOResponse(RequestType.GetRegisteredIDONames, new GetIDONamesResponseData { IDONames = new[] { "SLItems" } }).ResponseData);
+			Assert.Equal(new[] { "SLItems" }, Assert.IsType<GetIDONamesResponseData>(response).IDONames);
+		}
+
+		[Fact]
+		public void LicenseInfoCarriesItsStatus()
+		{
+			LicenseInfo read = (LicenseInfo)XmlSerializableObject.FromXml(typeof(LicenseInfo), new LicenseInfo(true, "Licensed").ToXml());
+			Assert.True(read.IsValid);
+			Assert.Equal("Licensed", read.Message);
+			Assert.False(((LicenseInfo)XmlSerializableObject.FromXml(typeof(LicenseInfo), "<License Status=\"valid\" />")).IsValid);
+		}
+
+		[Fact]
+		public void ScriptResponseEchoesItsRequest()
+		{
+			ScriptRequest request = new ScriptRequest { Target = CommandTarget.Form, Command = ScriptCommand.Refresh, TargetID = "Items", Parameters = { "a", "b" } };
+			ScriptRequest readRequest = ScriptRequest.FromXml(request.ToXml());
+			ScriptResponse response = new ScriptResponse(readRequest) { Success = false, Result = "busy" };
+
+			ScriptResponse read = ScriptResponse.FromXml(response.ToXml());
+			Assert.Equal(ScriptCommand.Refresh, read.Command);
+			Assert.Equal("Items", read.TargetID);
+			Assert.Equal(new[] { "a", "b" }, read.Parameters);
+			Assert.False(read.Success);
+			Assert.Equal("busy", read.Result);
 		}
 	}
 }
