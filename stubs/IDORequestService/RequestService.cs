@@ -4,8 +4,8 @@
 // reading requests and writing responses with 005's own envelope classes.
 //
 // Its collections are the DataTables of a DataSet (IDOData.xml beside it, a DataSet XML with its
-// schema): Users (UserName, Password) and Configurations (Name) check OpenSession, and every other
-// table is a collection. IDOCollections, IdoProperties and Columns are computed from those tables
+// schema): Users (UserName, Password) and Configurations (Name) check the logons, ExternalDataStores
+// (AccessKey, Entry) holds the data store entries, and every other table is a collection. IDOCollections, IdoProperties and Columns are computed from those tables
 // (a table's primary key gives its key properties). Changes are kept in memory while it runs.
 //
 // The IDO methods it carries out:
@@ -21,11 +21,12 @@
 // Sessions: OpenSession with a user and password, or with a token for a trusted workstation
 // (the hash of the request's fields and the session id that GetCryptLogonKey answered); the
 // same for OpenServiceSession with its service token. Impersonate checks the user's password,
-// which comes encrypted under a phrase built from that password and the user.
+// which comes encrypted under a phrase built from that password and the user. A logon answers a
+// heartbeat every minute (ClientRetryMinutes), and HeartbeatPulse is answered for open sessions.
 //
 // The form requests are answered from what the form saves kept (FormServer.cs).
 //
-// RequestService serves HTTP; Process(envelope, null) serves a caller in the same process.
+// RequestService serves HTTP; Process(envelope, false, null) serves a caller in the same process.
 using System;
 using System.Collections.Generic;
 using System.Data;
