@@ -101,12 +101,13 @@ Public Class ExchangeClient
 
     Private Function InternalEncodeSessionToken(ByVal strUserId As String, ByVal strPswd As String, ByVal strConfig As String) As String
         Dim strString As String = Me._exchangeUrl & "~~DRI~~" & strUserId & "~~DRI~~" & strPswd & "~~DRI~~" & strConfig
-        Return Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(strString))
+        'Protected for the current user, so the password can't be read from the token and a token can't be made by hand.
+        Return Convert.ToBase64String(System.Security.Cryptography.ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(strString), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser))
     End Function
 
     Private Sub InternalDecodeSessionToken(ByVal token As String)
         Try
-            Dim bytSessionToken() As Byte = Convert.FromBase64String(token)
+            Dim bytSessionToken() As Byte = System.Security.Cryptography.ProtectedData.Unprotect(Convert.FromBase64String(token), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser)
             Dim strString As String = System.Text.Encoding.UTF8.GetString(bytSessionToken)
 
             If String.IsNullOrEmpty(strString) OrElse strString.Trim() = "" OrElse Not strString.Contains("~~DRI~~") Then
@@ -721,7 +722,7 @@ Public Class ExchangeClient
                     End If
                 Next
 
-                For Each foundPost As PostItem In oResults.Items
+                For Each foundPost As PostItem In oResults.Items.OfType(Of PostItem)()
 
                     Dim newDataRow As DataRow = newDataTable.NewRow()
 
@@ -816,7 +817,16 @@ Public Class ExchangeClient
             Next
 
             If mChanges IsNot Nothing AndAlso mChanges.Rows.Count > 0 Then
+                Dim addedRows() As DataRow = ido.Tables(0).Rows.Cast(Of DataRow)().Where(Function(r) r.RowState = DataRowState.Added).ToArray()
                 Me.InternalInsert(mChanges)
+
+                'The new ids go back into the caller's rows, so they can be updated or deleted later.
+                For Each col As String In {"_Id", "_LastModifiedTime"}
+                    If Not ido.Tables(0).Columns.Contains(col) Then ido.Tables(0).Columns.Add(col, mChanges.Columns(col).DataType)
+                    For i = 0 To addedRows.Length - 1
+                        addedRows(i)(col) = mChanges.Rows(i)(col)
+                    Next
+                Next
             End If
 
             If zChanges IsNot Nothing AndAlso zChanges.Rows.Count > 0 Then
@@ -1059,6 +1069,14 @@ Public Class ExchangeClient
                         thatRow = table.Rows(saveIndex + j)
                         Dim memo As Item = results(j).Item
 
+                        'A column the item has no property for yet gets one, so the loop below saves its value too.
+                        For Each propertyItm As PropertyDefinitionBase In ExtendedProperties
+                            Dim exDefinition As ExtendedPropertyDefinition = TryCast(propertyItm, ExtendedPropertyDefinition)
+                            If exDefinition IsNot Nothing AndAlso Not thatRow.IsNull(exDefinition.Name) AndAlso Not memo.ExtendedProperties.Any(Function(p) p.PropertyDefinition.Name = exDefinition.Name) Then
+                                memo.SetExtendedProperty(exDefinition, thatRow(exDefinition.Name))
+                            End If
+                        Next
+
                         If memo.ExtendedProperties IsNot Nothing AndAlso memo.ExtendedProperties.Count > 0 Then
                             For n = memo.ExtendedProperties.Count - 1 To 0 Step -1
 
@@ -1070,7 +1088,7 @@ Public Class ExchangeClient
                                     Select Case memo.ExtendedProperties(n).PropertyDefinition.MapiType.ToString
                                         Case "Boolean"
                                             If IsNumeric(thatRow(extPropertyName)) Then
-                                                memo.SetExtendedProperty(memo.ExtendedProperties(n).PropertyDefinition, CInt(thatRow(extPropertyName)) = 1)
+                                                memo.SetExtendedProperty(memo.ExtendedProperties(n).PropertyDefinition, CInt(thatRow(extPropertyName)) <> 0)
                                             Else
                                                 memo.SetExtendedProperty(memo.ExtendedProperties(n).PropertyDefinition, thatRow(extPropertyName).ToString().Trim().ToLower = "true")
                                             End If

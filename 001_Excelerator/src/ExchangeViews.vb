@@ -57,61 +57,63 @@ Public Class ExchangeViews
 
             'connect outlook
             Using oLookApp As New NetOffice.OutlookApi.Application
-                Dim [nameSpace] As NetOffice.OutlookApi._NameSpace = Nothing
                 Try
-                    [nameSpace] = oLookApp.GetNamespace("mapi")
-                    ' Logon arguments are profile, password, show-dialog and new-session: no
-                    ' dialog is shown and a new session is requested.
-                    [nameSpace].Logon(profileName, Missing.Value, False, True)
-                Catch
-                    Throw New ExchangeException("Could not connect to Outlook profile:  " & profileName)
-                End Try
+                    Dim [nameSpace] As NetOffice.OutlookApi._NameSpace = Nothing
+                    Try
+                        [nameSpace] = oLookApp.GetNamespace("mapi")
+                        ' Logon arguments are profile, password, show-dialog and new-session: no
+                        ' dialog is shown and a new session is requested.
+                        [nameSpace].Logon(profileName, Missing.Value, False, True)
+                    Catch
+                        Throw New ExchangeException("Could not connect to Outlook profile:  " & profileName)
+                    End Try
 
-                'find folder
-                Dim mapiFolder As NetOffice.OutlookApi.MAPIFolder = Nothing
-                Try
-                    ' The first element is looked up among the session's top-level folders, each
-                    ' later one among the previous folder's subfolders. A failed lookup at any
-                    ' depth is reported with the whole path.
-                    For i As Integer = 0 To profileFolderElements.GetUpperBound(0)
-                        If i = 0 Then
-                            mapiFolder = [nameSpace].Folders(profileFolderElements(i))
-                        ElseIf i = profileFolderElements.GetUpperBound(0) Then
-                            mapiFolder = mapiFolder.Folders(profileFolderElements(i))
-                        Else
-                            mapiFolder = mapiFolder.Folders(profileFolderElements(i))
+                    'find folder
+                    Dim mapiFolder As NetOffice.OutlookApi.MAPIFolder = Nothing
+                    Try
+                        ' The first element is looked up among the session's top-level folders, each
+                        ' later one among the previous folder's subfolders. A failed lookup at any
+                        ' depth is reported with the whole path.
+                        For i As Integer = 0 To profileFolderElements.GetUpperBound(0)
+                            If i = 0 Then
+                                mapiFolder = [nameSpace].Folders(profileFolderElements(i))
+                            ElseIf i = profileFolderElements.GetUpperBound(0) Then
+                                mapiFolder = mapiFolder.Folders(profileFolderElements(i))
+                            Else
+                                mapiFolder = mapiFolder.Folders(profileFolderElements(i))
+                            End If
+                        Next
+                    Catch
+                        Throw New ExchangeException("Could Not find folder: " & folderPath)
+                    End Try
+
+                    'see whether view already exists
+                    Dim view As NetOffice.OutlookApi.TableView
+                    ' Checked before Add so a duplicate name gets its own message instead of the
+                    ' generic "Could not create view".
+                    For Each view In mapiFolder.Views.Cast(Of OutlookApi.TableView)
+                        If viewName = view.Name Then
+                            Throw New ExchangeException("Cannot create this view since it already exists: " & viewName)
                         End If
                     Next
-                Catch
-                    Throw New ExchangeException("Could Not find folder: " & folderPath)
+
+                    'create view
+                    Dim this_view As NetOffice.OutlookApi.View
+                    Try
+                        ' Save option 0 stores the view on this folder for everyone.
+                        this_view = mapiFolder.Views.Add(viewName, NetOffice.OutlookApi.Enums.OlViewType.olTableView, 0)
+                        ' The XML must be assigned before Save, or the view is stored with the default
+                        ' layout from Add.
+                        this_view.XML = viewXmlString
+                        this_view.Save()
+                    Catch
+                        Throw New ExchangeException("Could not create view: " & viewName)
+                    End Try
+                Finally
+                    'cleanup outlook, also when a step above failed
+                    oLookApp.Quit()
+                    oLookApp.Dispose()
                 End Try
-
-                'see whether view already exists
-                Dim view As NetOffice.OutlookApi.TableView
-                ' Checked before Add so a duplicate name gets its own message instead of the
-                ' generic "Could not create view".
-                For Each view In mapiFolder.Views.Cast(Of OutlookApi.TableView)
-                    If viewName = view.Name Then
-                        Throw New ExchangeException("Cannot create this view since it already exists: " & viewName)
-                    End If
-                Next
-
-                'create view
-                Dim this_view As NetOffice.OutlookApi.View
-                Try
-                    ' Save option 0 stores the view on this folder for everyone.
-                    this_view = mapiFolder.Views.Add(viewName, NetOffice.OutlookApi.Enums.OlViewType.olTableView, 0)
-                    ' The XML must be assigned before Save, or the view is stored with the default
-                    ' layout from Add.
-                    this_view.XML = viewXmlString
-                    this_view.Save()
-                Catch
-                    Throw New ExchangeException("Could not create view: " & viewName)
-                End Try
-
-                'cleanup outlook
-                oLookApp.Quit()
-                oLookApp.Dispose()
             End Using
 
         Catch exch As ExchangeException
@@ -143,65 +145,67 @@ Public Class ExchangeViews
             'connect outlook
             Dim thisView As Schema.View = Nothing
             Using oLookApp As New NetOffice.OutlookApi.Application
-                Dim [nameSpace] As NetOffice.OutlookApi._NameSpace = Nothing
                 Try
-                    [nameSpace] = oLookApp.GetNamespace("mapi")
-                    [nameSpace].Logon(profileName, Missing.Value, False, True)
-                Catch
-                    Throw New ExchangeException("Could not connect to Outlook profile: " & profileName)
+                    Dim [nameSpace] As NetOffice.OutlookApi._NameSpace = Nothing
+                    Try
+                        [nameSpace] = oLookApp.GetNamespace("mapi")
+                        [nameSpace].Logon(profileName, Missing.Value, False, True)
+                    Catch
+                        Throw New ExchangeException("Could not connect to Outlook profile: " & profileName)
+                    End Try
+
+                    'find folder
+                    Dim mapiFolder As NetOffice.OutlookApi.MAPIFolder = Nothing
+                    Try
+                        For i As Integer = 0 To profileFolderElements.GetUpperBound(0)
+                            If i = 0 Then
+                                mapiFolder = [nameSpace].Folders(profileFolderElements(i))
+                            ElseIf i = profileFolderElements.GetUpperBound(0) Then
+                                mapiFolder = mapiFolder.Folders(profileFolderElements(i))
+                            Else
+                                mapiFolder = mapiFolder.Folders(profileFolderElements(i))
+                            End If
+                        Next
+                    Catch
+                        Throw New ExchangeException("Could Not find folder: " & folderPath)
+                    End Try
+
+                    'find view
+                    Dim view As NetOffice.OutlookApi.TableView
+                    Try
+                        ' The loop does not stop at a match. If several views share the name, the last
+                        ' one that parses wins.
+                        For Each view In mapiFolder.Views.Cast(Of OutlookApi.TableView)
+                            If viewName = view.Name Then
+                                'deserialize view Xml
+                                Dim vXserializer As XmlSerializer = Nothing
+                                ' A view whose XML cannot be parsed or deserialized is skipped
+                                ' silently and leaves thisView as it was.
+                                Try
+                                    Dim tmpXdoc As XDocument = XDocument.Parse(view.XML)
+                                    vXserializer = New XmlSerializer(GetType(Schema.View))
+                                    Using reader As XmlReader = tmpXdoc.CreateReader()
+                                        thisView = CType(vXserializer.Deserialize(reader), Schema.View)
+                                    End Using
+                                Catch
+                                Finally
+                                    vXserializer = Nothing
+                                End Try
+                            End If
+                        Next
+                    Catch
+                        Throw New ExchangeException("Could Not find view: " & viewName)
+                    End Try
+
+                    ' Also covers a name that matched only views with unreadable XML.
+                    If thisView Is Nothing Then
+                        Throw New ExchangeException("Could Not find view: " & viewName)
+                    End If
+                Finally
+                    'cleanup outlook, also when a step above failed
+                    oLookApp.Quit()
+                    oLookApp.Dispose()
                 End Try
-
-                'find folder
-                Dim mapiFolder As NetOffice.OutlookApi.MAPIFolder = Nothing
-                Try
-                    For i As Integer = 0 To profileFolderElements.GetUpperBound(0)
-                        If i = 0 Then
-                            mapiFolder = [nameSpace].Folders(profileFolderElements(i))
-                        ElseIf i = profileFolderElements.GetUpperBound(0) Then
-                            mapiFolder = mapiFolder.Folders(profileFolderElements(i))
-                        Else
-                            mapiFolder = mapiFolder.Folders(profileFolderElements(i))
-                        End If
-                    Next
-                Catch
-                    Throw New ExchangeException("Could Not find folder: " & folderPath)
-                End Try
-
-                'find view
-                Dim view As NetOffice.OutlookApi.TableView
-                Try
-                    ' The loop does not stop at a match. If several views share the name, the last
-                    ' one that parses wins.
-                    For Each view In mapiFolder.Views.Cast(Of OutlookApi.TableView)
-                        If viewName = view.Name Then
-                            'deserialize view Xml
-                            Dim vXserializer As XmlSerializer = Nothing
-                            ' A view whose XML cannot be parsed or deserialized is skipped
-                            ' silently and leaves thisView as it was.
-                            Try
-                                Dim tmpXdoc As XDocument = XDocument.Parse(view.XML)
-                                vXserializer = New XmlSerializer(GetType(Schema.View))
-                                Using reader As XmlReader = tmpXdoc.CreateReader()
-                                    thisView = CType(vXserializer.Deserialize(reader), Schema.View)
-                                End Using
-                            Catch
-                            Finally
-                                vXserializer = Nothing
-                            End Try
-                        End If
-                    Next
-                Catch
-                    Throw New ExchangeException("Could Not find view: " & viewName)
-                End Try
-
-                ' Also covers a name that matched only views with unreadable XML.
-                If thisView Is Nothing Then
-                    Throw New ExchangeException("Could Not find view: " & viewName)
-                End If
-
-                'cleanup outlook
-                oLookApp.Quit()
-                oLookApp.Dispose()
             End Using
 
             'return view schema
@@ -321,16 +325,11 @@ Public Class ExchangeViews
         <XmlRoot(ElementName:="groupby")>
         Public Class Groupby
             ''' <summary>
-            ''' Read-only getter that builds a new list on every call. Entries come out in ascending
-            ''' index order whatever order Add was called in, and edits to the returned list do not
-            ''' reach _OrderList.
+            ''' Entries come out in ascending index order whatever order Add was called in. The
+            ''' serializer reads the entries of a stored view back into this same list.
             ''' </summary>
             <XmlElement(ElementName:="order")>
-            Public ReadOnly Property Order As List(Of Schema.Order)
-                Get
-                    Return _OrderList.Values.ToList
-                End Get
-            End Property
+            Public ReadOnly Property Order As New List(Of Schema.Order)
             <XmlIgnore>
             Private ReadOnly _OrderList As SortedList(Of Integer, Schema.Order)
             Public Sub New()
@@ -339,7 +338,9 @@ Public Class ExchangeViews
             Public Sub Add(ByVal index As Integer, ByVal heading As String, ByVal prop As String, ByVal type As String, ByVal sort As String)
                 ' SortedList.Add throws ArgumentException when the index is already used, so each
                 ' group level needs a distinct index.
-                _OrderList.Add(index, New Schema.Order(heading:=heading, prop:=prop, type:=type, sort:=sort))
+                Dim entry As New Schema.Order(heading:=heading, prop:=prop, type:=type, sort:=sort)
+                _OrderList.Add(index, entry)
+                Me.Order.Insert(_OrderList.IndexOfKey(index), entry)
             End Sub
         End Class
         <XmlRoot(ElementName:="orderby")>

@@ -30,7 +30,21 @@ namespace NetOffice.OutlookApi
 			return new _NameSpace();
 		}
 
-		public void Quit() { }
+		/// <summary>
+		/// How many applications were started and have not quit: Outlook processes left running.
+		/// </summary>
+		public static int Running { get; private set; }
+
+		private bool quit;
+
+		public Application() { Running++; }
+
+		public void Quit()
+		{
+			if (!quit)
+				Running--;
+			quit = true;
+		}
 
 		public void Dispose() { }
 	}

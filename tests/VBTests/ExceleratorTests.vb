@@ -22,7 +22,7 @@ Public Class ExceleratorTests
     End Sub
 
     Private Function Load(folder As String) As DataTable
-        Return _client.LoadDataSet(_token, folder, "_Subject,Qty,Bin", "", "", "", 0).Tables(0)
+        Return _client.LoadDataSet(_token, folder, "_Subject,Qty,Bin,Counted", "", "", "", 0).Tables(0)
     End Function
 
     Private Shared Function NewTable(folder As String) As DataTable
@@ -31,6 +31,7 @@ Public Class ExceleratorTests
         table.Columns.Add("_Class", GetType(String))
         table.Columns.Add("Qty", GetType(Integer))
         table.Columns.Add("Bin", GetType(String))
+        table.Columns.Add("Counted", GetType(Boolean))
         Return table
     End Function
 
@@ -45,11 +46,15 @@ Public Class ExceleratorTests
 
     <Fact>
     Public Sub SaveAddsChangesAndDeletesPostsThenLoadShowsThem()
+        Assert.DoesNotContain("secret", Text.Encoding.UTF8.GetString(Convert.FromBase64String(_token)))
         Dim table As DataTable = NewTable("Stock")
         Add(table, "Bolt", 12, "A1")
         Add(table, "Gear", 3, "B2")
         Dim data As New DataSet()
         data.Tables.Add(table)
+        _client.SaveDataSet(_token, data, False, "", "", "")
+        ' The saved rows hold their new ids, so the same table saves a property that Gear lacked.
+        table.Rows(1)("Counted") = True
         _client.SaveDataSet(_token, data, False, "", "", "")
 
         table = Load("Stock")
@@ -57,6 +62,7 @@ Public Class ExceleratorTests
         Assert.Equal("Stock", table.TableName)
         Assert.Equal("IPM.Post.Stock", table.Rows(0)("_Class"))
         Assert.Equal(GetType(Integer), table.Columns("Qty").DataType)
+        Assert.Equal({"Bolt:", "Gear:True"}, table.Rows.Cast(Of DataRow)().Select(Function(r) r("_Subject") & ":" & r("Counted").ToString()).OrderBy(Function(s) s).ToArray())
 
         Dim gear As DataRow = table.Rows.Cast(Of DataRow)().First(Function(r) r("_Subject").ToString() = "Gear")
         gear("Qty") = 30
@@ -89,9 +95,12 @@ Public Class ExceleratorTests
 
     <Fact>
     Public Sub ViewCreatedOnAFolderIsFoundWithItsColumnsAndSort()
+        Dim running As Integer = NetOffice.OutlookApi.Application.Running
         Dim view As New ExchangeViews.Schema.View("Stock view")
         view.AddColumn("Qty", "http://schemas.microsoft.com/mapi/string/{00020329-0000-0000-C000-000000000046}/Qty", "integer", "text-align:right", "")
         view.AddSortBy("Subject", "urn:schemas:httpmail:subject", "string", "desc")
+        view.AddGroupBy(2, "Bin", "Bin", "string", "asc")
+        view.AddGroupBy(1, "Category", "Category", "string", "asc")
 
         ExchangeViews.Create("Default", "\\" & Mailbox & "\Stock", "Stock view", view)
         Dim found As ExchangeViews.Schema.View = ExchangeViews.Find("Default", "\\" & Mailbox & "\Stock", "Stock view")
@@ -99,9 +108,12 @@ Public Class ExceleratorTests
         Assert.Equal("Stock view", found.Viewname)
         Assert.Contains("Qty", found.Column.Select(Function(c) c.Heading))
         Assert.Equal("desc", found.Orderby.Order.Sort)
+        Assert.Equal({"Category", "Bin"}, found.Groupby.Order.Select(Function(o) o.Heading).ToArray())
         Dim again As Exception = Assert.ThrowsAny(Of Exception)(Sub() ExchangeViews.Create("Default", "\\" & Mailbox & "\Stock", "Stock view", view))
         Assert.Equal("Cannot create this view since it already exists: Stock view", again.Message)
         Assert.Equal("Could Not find folder: \\" & Mailbox & "\Nowhere", Assert.ThrowsAny(Of Exception)(Function() ExchangeViews.Find("Default", "\\" & Mailbox & "\Nowhere", "Stock view")).Message)
+        ' Outlook quits after the failed calls too.
+        Assert.Equal(running, NetOffice.OutlookApi.Application.Running)
     End Sub
 
     <Fact>
