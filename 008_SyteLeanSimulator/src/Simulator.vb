@@ -422,7 +422,9 @@ Public Class Simulator
             Dim weeklyHistoryList As New List(Of WeeklyQuantity)
             For Each historyItem As SimulationData.PullItemSimHistoryRow In _simData.PullItemSimHistory
                 If (historyItem.pull_item = itemRow.pull_item And historyItem.whse = itemRow.whse) Then
-                    Dim wk As New WeeklyQuantity() With {.Week = DatePart(DateInterval.WeekOfYear, historyItem.PullItemDate, FirstDayOfWeek.System, FirstWeekOfYear.System),
+                    ' Weeks are counted on from this year's week numbers, so last year's weeks come
+                    ' out at zero or below and still lie the right number of weeks back.
+                    Dim wk As New WeeklyQuantity() With {.Week = currWk - WeeksBetween(historyItem.PullItemDate, Date.Now),
                                                          .Qty = historyItem.PullItemQty}
                     weeklyHistoryList.Add(wk)
                 End If
@@ -456,7 +458,8 @@ Public Class Simulator
             Dim weeklyForecastList As New List(Of WeeklyQuantity)
             For Each forecastItem As SimulationData.PullItemSimForecastRow In _simData.PullItemSimForecast
                 If (forecastItem.pull_item = itemRow.pull_item And forecastItem.whse = itemRow.whse) Then
-                    Dim wk As New WeeklyQuantity() With {.Week = DatePart(DateInterval.WeekOfYear, forecastItem.PullItemDate, FirstDayOfWeek.System, FirstWeekOfYear.System),
+                    ' Next year's weeks come out above this year's last week number.
+                    Dim wk As New WeeklyQuantity() With {.Week = currWk + WeeksBetween(Date.Now, forecastItem.PullItemDate),
                                                          .Qty = forecastItem.PullItemQty}
                     weeklyForecastList.Add(wk)
                 End If
@@ -562,6 +565,9 @@ Public Class Simulator
                 xlWorkBook = xlApp.Workbooks.Open(_excelDataPath)
             Catch ex As Exception
                 _log.Add(ex.Message)
+                ' Excel quits when it started but the workbook did not open.
+                If xlApp IsNot Nothing Then xlApp.Quit()
+                ReleaseObject(xlApp)
                 ExportCSV()
                 Exit Sub
             End Try
@@ -687,7 +693,7 @@ Public Class Simulator
                             fileRowItems.Add("0")
                         End If
                     Else 'text and date... just quote and write it all the same.
-                        fileRowItems.Add("""" & row.Item(col).ToString() & """")
+                        fileRowItems.Add("""" & row.Item(col).ToString().Replace("""", """""") & """")
                     End If
                 Next
                 fileContents.Add(String.Join(",", fileRowItems.ToArray()))
@@ -1094,8 +1100,17 @@ Public Class Simulator
             End If
         Catch ex As Exception
             _log.Add(ex.Message)
+            ' The run stops here, so no half-calculated item is exported.
+            Throw
         End Try
     End Sub
+    ''' <summary>
+    ''' The number of weeks from the week holding fromDate to the week holding toDate, counted
+    ''' between the weeks' first days, so also across a year's end.
+    ''' </summary>
+    Private Function WeeksBetween(fromDate As Date, toDate As Date) As Integer
+        Return (toDate.Date.AddDays(1 - Weekday(toDate, FirstDayOfWeek.System)) - fromDate.Date.AddDays(1 - Weekday(fromDate, FirstDayOfWeek.System))).Days \ 7
+    End Function
     Private Function IsWeekDay(dt As Date) As Boolean
         Select Case dt.DayOfWeek
             Case DayOfWeek.Sunday : Return False

@@ -32,7 +32,15 @@ namespace Microsoft.Office.Interop.Excel
 			ScreenUpdating = true;
 			Ready = true;
 			Cursor = XlMousePointer.xlDefault;
+			Running++;
 		}
+
+		/// <summary>
+		/// How many applications were started and have not quit: Excel processes left running.
+		/// </summary>
+		public static int Running { get; private set; }
+
+		private bool quit;
 
 		public Workbooks Workbooks { get; private set; }
 		public Workbook ActiveWorkbook { get; internal set; }
@@ -50,6 +58,9 @@ namespace Microsoft.Office.Interop.Excel
 		{
 			foreach (Workbook book in Workbooks.ToList())
 				book.Close();
+			if (!quit)
+				Running--;
+			quit = true;
 		}
 	}
 

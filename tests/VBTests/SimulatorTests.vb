@@ -106,8 +106,11 @@ Public Class SimulatorTests
     <Fact>
     Public Sub MissingWorkbookExportsCsvInstead()
         File.Delete(Path.Combine(_folder, "PullItemSimulationExport.xlsx"))
+        Dim running As Integer = Microsoft.Office.Interop.Excel.Application.Running
 
         Run(New Options())
+
+        Assert.Equal(running, Microsoft.Office.Interop.Excel.Application.Running)
 
         Dim lines() As String = File.ReadAllLines(Path.Combine(_folder, "PullItemSimulationExport.csv"))
         Assert.StartsWith("""Pull_Item"",""Description"",""ADU"",", lines(0))
@@ -147,14 +150,41 @@ Public Class SimulatorTests
     End Sub
 
     <Fact>
-    Public Sub UnknownServiceLevelLeavesItemsUncalculated()
-        Dim log As DebugLog = Run(New Options() With {.SimServiceLevel = "42%"})
+    Public Sub UnknownServiceLevelStopsTheRunBeforeExport()
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() Run(New Options() With {.SimServiceLevel = "42%"}))
 
-        Assert.Contains(log.Lines, Function(l) l.Contains("key"))
+        Assert.Contains("key", ex.Message)
         Using book As New XLWorkbook(Path.Combine(_folder, "PullItemSimulationExport.xlsx"))
-            Dim row As IXLRow = book.Worksheet("Data").Row(2)
-            Assert.Equal(0, row.Cell(3).GetDouble())
-            Assert.Equal("", row.Cell(24).GetString())
+            Assert.Equal(1, book.Worksheet("Data").RowsUsed().Count())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WeeklyHistoryAndDemandLandInTheirWeeksAcrossTheYearEnd()
+        ' Usage in each of the last 12 weeks and demand in each of the next 3, mid-week; in
+        ' December and in the first weeks of a year some of these weeks lie in another year.
+        Dim midWeek As Date = Date.Today.AddDays(3 - (7 + Date.Today.DayOfWeek - Globalization.CultureInfo.CurrentCulture.DateTimeFormat.FirstDayOfWeek) Mod 7)
+        Dim data As New DataSet()
+        IDOService.AddTable(data, "Users", "UserName,Password", 1, {"sa", "demo"})
+        IDOService.AddTable(data, "Configurations", "Name", 1, {"DEMO"})
+        IDOService.AddTable(data, "SLInvParms", "ParmKey:Int32,DefWhse", 1, {0, "MAIN"})
+        IDOService.AddTable(data, "SLItems", "Item,Description,MatlType,PMTCode,UnitCost:Decimal,DaysSupply:Decimal,LeadTime:Int32,LowLevel:Int32,OrderMin:Decimal,OrderMult:Decimal,PlanCode,ProductCode,QtyUsedYtd:Decimal", 1,
+                            {"D", "Nut", "M", "P", 3D, 10D, 16, 1, 1D, 1D, "PLN", "FAST", 500D})
+        IDOService.AddTable(data, "SLItemwhses", "Item,Whse,QtyOnHand:Decimal,QtyOrdered:Decimal,QtyTrans:Decimal,QtyWip:Decimal", 2, {"D", "MAIN", 50D, 0D, 0D, 0D})
+        IDOService.AddTable(data, "SLPoitems", "PoNum,Item,Whse,Stat,RefType,QtyOrdered:Decimal", 1)
+        IDOService.AddTable(data, "SLMatltrans", "TransNum:Int32,Item,Whse,TransDate:DateTime,TransType,RefType,Loc,Qty:Decimal", 1,
+                            Enumerable.Range(1, 12).Select(Function(k) New Object() {k, "D", "MAIN", midWeek.AddDays(-7 * k), "I", "J", "STOCK", -k * 1D}).ToArray())
+        IDOService.AddTable(data, "SLPlanningDetails", "PlanId:Int32,Item,RcptRqmt,DueDate:DateTime,QtyReq:Decimal", 1,
+                            Enumerable.Range(1, 3).Select(Function(k) New Object() {k, "D", "Q", midWeek.AddDays(7 * k), 10D * k}).ToArray())
+        Using service As New IDOService(data)
+            Run(New Options() With {.IdoServerName = service.Host})
+        End Using
+
+        Using book As New XLWorkbook(Path.Combine(_folder, "PullItemSimulationExport.xlsx"))
+            Dim sheet As IXLWorksheet = book.Worksheet("Data")
+            Dim value = Function(name As String) sheet.Cell(2, sheet.Row(1).CellsUsed().First(Function(c) c.GetString() = name).Address.ColumnNumber).GetDouble()
+            Assert.Equal(Enumerable.Range(1, 12).Select(Function(k) CDbl(k)).ToArray(), Enumerable.Range(1, 12).Select(Function(k) value("History" & k)).ToArray())
+            Assert.Equal({10.0, 20.0, 30.0, 0.0}, Enumerable.Range(1, 4).Select(Function(k) value("Future" & k)).ToArray())
         End Using
     End Sub
 End Class
