@@ -336,7 +336,7 @@ namespace InventoryImporter
                                             }
                                             else
                                             {
-                                                table.Rows[rownumber][name] = number.ToString("0.00000");
+                                                table.Rows[rownumber][name] = number.ToString();
                                             }
 
                                             break;
@@ -756,7 +756,7 @@ namespace InventoryImporter
                                                 }
                                                 else
                                                 {
-                                                    ido.Rows[rownumber][name] = number.ToString("0.00000");
+                                                    ido.Rows[rownumber][name] = number.ToString();
                                                 }
 
                                                 break;

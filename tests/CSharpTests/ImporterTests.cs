@@ -47,6 +47,7 @@ namespace CSharpTests
 			Assert.Equal(4.5m, decimal.Parse((string)saved.Rows[1]["Qty"], CultureInfo.InvariantCulture));
 			Assert.Equal("20261215 09:05:00.000", saved.Rows[1]["TransDate"]);
 			Assert.Equal(saved.Rows[0]["_ItemId"], receipts.Rows[0]["_ItemId"]);
+			Assert.Equal("101", receipts.Rows[0]["TransNum"]);
 			Assert.Equal(DataRowState.Unchanged, receipts.Rows[1].RowState);
 		}
 
