@@ -8,7 +8,7 @@ namespace Dorsatix.IDO.Protocol
 	/// A ResponseData object is really a StringBuilder wrapped object that contains a Server response message (see
 	/// OperationMessage.FromResponseData) and as its payload an instance of this class.
 	/// </summary>
-	[MGPreGenSerializerAttribute, XmlRootAttribute("HeartbeatPulse")]
+	[MGPreGenSerializerAttribute, XmlRootAttribute("ResponseData")]
 	public class HeartbeatPulseResponseData : HeartbeatPulseDataBase
 	{
         /// <summary>
@@ -40,8 +40,8 @@ namespace Dorsatix.IDO.Protocol
 		/// <returns>An instance of HeartbeatPulseResponseData from the payload of the given ResponseData object</returns>
 		public static HeartbeatPulseResponseData FromResponseData(ResponseData responseData)
 		{
-			// This passes the full ToXml output of the response, not just its payload, so that XML
-			// must deserialize as HeartbeatPulse.
+			// The payload's elements sit directly under ResponseData, the root name declared on this
+			// class, so the full ToXml output of the response reads back as this type.
 			return FromXml(responseData.ToXml());
 		}
 

@@ -89,12 +89,15 @@ namespace Dorsatix.IDO.Protocol
 				// Serialize the property values first
 				foreach ( IDOPropertyValue value in PropertyValues )
 				{
-					// Only the value text is emitted; the Modified flag is not written here. A
-					// null value becomes a "P" element with no text.
+					// The value text and, when set, the Modified flag, which FromXmlElement reads
+					// back. A null value becomes a "P" element with no text.
 					elems[index] = doc.CreateElement( "P" );
 					
 					if ( !value.IsNull )
 						elems[index].InnerText = value.Value;
+
+					if ( value.Modified )
+						elems[index].SetAttribute( "Modified", value.XmlModifiedFlag );
 
 					index ++;
 				}

@@ -334,7 +334,7 @@ namespace Dorsatix.IDO.Protocol
                 // criteria, every item would match.
                 for (int i = 0; result && i < propertyIndexes.Length; i++)
                 {
-                    if (item.PropertyValues[propertyIndexes[i]].Value != internalValues[i])
+                    if (propertyIndexes[i] < 0 || item.PropertyValues[propertyIndexes[i]].Value != internalValues[i])
                         result = false;
                 }
 

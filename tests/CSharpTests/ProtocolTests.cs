@@ -54,8 +54,10 @@ namespace CSharpTests
 			response.PropertyList = new PropertyList("Item,Qty,Due");
 			response.AddNewItem(new object[] { "A-1", 2.5m, new DateTime(2026, 1, 2, 3, 4, 5, 6) });
 			response.AddNewItem(new object[] { "B-2", IDONull.Value, DBNull.Value });
+			response.Items[0].PropertyValues[1].Modified = true;
 
 			LoadCollectionResponseData read = RoundTripResponse<LoadCollectionResponseData>(RequestType.LoadCollection, response);
+			Assert.Equal(new[] { false, true, false }, read.Items[0].PropertyValues.Select(v => v.Modified).ToArray());
 			DataTable table = new DataTable();
 			table.Columns.Add("Item", typeof(string));
 			table.Columns.Add("Qty", typeof(decimal));
@@ -196,6 +198,8 @@ namespace CSharpTests
 
 			PayloadBase response = PayloadFactory.CreateResponsePayload(RequestType.GetRegisteredIDONames, new IDOResponse(RequestType.GetRegisteredIDONames, new GetIDONamesResponseData { IDONames = new[] { "SLItems" } }).ResponseData);
 			Assert.Equal(new[] { "SLItems" }, Assert.IsType<GetIDONamesResponseData>(response).IDONames);
+			PayloadBase pulse = PayloadFactory.CreateResponsePayload(RequestType.HeartbeatPulse, new IDOResponse(RequestType.HeartbeatPulse, new HeartbeatPulseResponseData { SessionID = "S1" }).ResponseData);
+			Assert.Equal("S1", Assert.IsType<HeartbeatPulseResponseData>(pulse).SessionID);
 		}
 
 		[Fact]
