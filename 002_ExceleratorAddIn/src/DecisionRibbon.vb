@@ -105,8 +105,8 @@ Public Class DecisionRibbon
                     Using exec As ExecAction = New ExecAction()
                         exec.Path = "Excelerator.exe"
                         ' The task always processes whichever workbook was active when the button
-                        ' was clicked. Its full path is the only argument.
-                        exec.Arguments = win.Application.ActiveWorkbook.FullName
+                        ' was clicked. Its full path, quoted, is the only argument.
+                        exec.Arguments = """" & win.Application.ActiveWorkbook.FullName & """"
                         ' The working directory is the Excelerator folder under the user's
                         ' Documents folder.
                         exec.WorkingDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Personal) & "\Excelerator"

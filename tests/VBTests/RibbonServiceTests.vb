@@ -114,7 +114,7 @@ Public Class RibbonServiceTests
 
     <Fact>
     Public Sub ScheduleRegistersDailyTasksNumberedAndCancelRegistersNothing()
-        _host.Book.SaveAs(Path.Combine(_taskFolder & "-book", "Load.xlsx"))
+        _host.Book.SaveAs(Path.Combine(_taskFolder & " book", "Load plan.xlsx"))
 
         _host.Click("ScheduleExceleratorButton")
         _host.Click("ScheduleExceleratorButton")
@@ -124,7 +124,7 @@ Public Class RibbonServiceTests
         Assert.Equal({"Excelerator Daily Process", "Excelerator Daily Process 2"}, Directory.GetFiles(_taskFolder).Select(Function(f) Path.GetFileNameWithoutExtension(f)).OrderBy(Function(n) n).ToArray())
         Dim task As XElement = XElement.Load(Path.Combine(_taskFolder, "Excelerator Daily Process.xml"))
         Assert.Equal("Excelerator.exe", task.<Exec>.@Path)
-        Assert.Equal(_host.Book.FullName, task.<Exec>.@Arguments)
+        Assert.Equal("""" & _host.Book.FullName & """", task.<Exec>.@Arguments)
         Assert.Equal("1", task.<Daily>.@DaysInterval)
         Assert.Equal(3, _host.Dialogs.Where(Function(d) d.StartsWith("Task: ")).Count())
         Assert.Equal(2, _host.Dialogs.Where(Function(d) d.StartsWith("Success: Task Scheduled!")).Count())
