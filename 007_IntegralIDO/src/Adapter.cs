@@ -625,8 +625,8 @@ namespace Integral.IDO
         {
             try
             {
-                // Empty entries are dropped, so "A,,B," gives A and B. A null string throws here
-                // and is only logged, so the save that follows still runs.
+                // Empty entries are dropped, so "A,,B," gives A and B. A null string throws here;
+                // the error is logged and passed on, so no save follows.
                 var propertyList = propertiesToUpdate.Split(new string[] { "," }, StringSplitOptions.RemoveEmptyEntries);
 
                 foreach (DataColumn column in tbl.Columns)
@@ -651,6 +651,7 @@ namespace Integral.IDO
             catch (Exception ex)
             {
                 _log += "[MarkTableForUpdate] " + ex.Message + "\r\n";
+                throw;
             }
         }
 
