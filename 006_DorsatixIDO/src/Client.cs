@@ -1273,7 +1273,7 @@ namespace Dorsatix.IDO
         requestData.LanguageID = cultureInfo.Name;
         requestData.ApplicationName = applicationName;
         requestData.MachineName = Environment.MachineName;
-        requestData.DomainUserName = Environment.UserDomainName;
+        requestData.DomainUserName = Environment.UserName;
         request.SetRequestPayload(requestData);
         
         response = GetResponse(request);
@@ -1417,6 +1417,8 @@ namespace Dorsatix.IDO
       try
       {
         lockedHeartbeat = Monitor.TryEnter(pulseLock, 0);
+        if (!lockedHeartbeat)
+          return;
 
         HeartbeatPulseRequestData hbData = new HeartbeatPulseRequestData(SessionID);
         //  We create a heartbeat requestData and pass it off to the server out of band.
