@@ -19,28 +19,36 @@ Public Class SimulatorTests
         Directory.CreateDirectory(_folder)
         File.Copy(Path.Combine(Path.GetDirectoryName(GetType(Options).Assembly.Location), "PullItemSimulationExport.xlsx"), Path.Combine(_folder, "PullItemSimulationExport.xlsx"))
         Directory.SetCurrentDirectory(_folder)
-        Dim data As New DataSet()
         Dim today As Date = Date.Today
-        IDOService.AddTable(data, "Users", "UserName,Password", 1, {"sa", "demo"})
-        IDOService.AddTable(data, "Configurations", "Name", 1, {"DEMO"})
-        IDOService.AddTable(data, "SLInvParms", "ParmKey:Int32,DefWhse", 1, {0, "MAIN"})
-        IDOService.AddTable(data, "SLItems", "Item,Description,MatlType,PMTCode,UnitCost:Decimal,DaysSupply:Decimal,LeadTime:Int32,LowLevel:Int32,OrderMin:Decimal,OrderMult:Decimal,PlanCode,ProductCode,QtyUsedYtd:Decimal", 1,
-                            {"A", "Bolt", "M", "P", 3D, 10D, 16, 1, 1D, 1D, "PLN", "FAST", 500D},
-                            {"B", "Gear", "M", "P", 2D, 0D, 4, 1, 1D, 1D, "PLN", "DRIVE", 100D},
-                            {"C", "Washer", "M", "P", 0.5D, 0D, 4, 1, 1D, 1D, "PLN", "FAST", 900D})
-        IDOService.AddTable(data, "SLItemwhses", "Item,Whse,QtyOnHand:Decimal,QtyOrdered:Decimal,QtyTrans:Decimal,QtyWip:Decimal", 2,
-                            {"A", "MAIN", 200D, 0D, 0D, 0D}, {"B", "MAIN", 5D, 0D, 0D, 0D})
-        IDOService.AddTable(data, "SLPoitems", "PoNum,Item,Whse,Stat,RefType,QtyOrdered:Decimal", 1)
-        IDOService.AddTable(data, "SLMatltrans", "TransNum:Int32,Item,Whse,TransDate:DateTime,TransType,RefType,Loc,Qty:Decimal", 1,
-                            {1, "A", "MAIN", today.AddDays(-14), "I", "J", "STOCK", -130D},
-                            {2, "A", "MAIN", today.AddDays(-20), "R", "P", "STOCK", 500D},
-                            {3, "C", "MAIN", today.AddDays(-14), "I", "J", "STOCK", -5D})
-        IDOService.AddTable(data, "SLPlanningDetails", "PlanId:Int32,Item,RcptRqmt,DueDate:DateTime,QtyReq:Decimal", 1,
-                            {1, "A", "Q", today.AddDays(7), 50D}, {2, "B", "Q", today.AddDays(10), 40D}, {3, "B", "R", today.AddDays(10), 99D})
+        Dim data As DataSet = NewData({New Object() {"A", "Bolt", "M", "P", 3D, 10D, 16, 1, 1D, 1D, "PLN", "FAST", 500D},
+                                       New Object() {"B", "Gear", "M", "P", 2D, 0D, 4, 1, 1D, 1D, "PLN", "DRIVE", 100D},
+                                       New Object() {"C", "Washer", "M", "P", 0.5D, 0D, 4, 1, 1D, 1D, "PLN", "FAST", 900D}},
+                                      {New Object() {"A", "MAIN", 200D, 0D, 0D, 0D}, New Object() {"B", "MAIN", 5D, 0D, 0D, 0D}},
+                                      {New Object() {1, "A", "MAIN", today.AddDays(-14), "I", "J", "STOCK", -130D},
+                                       New Object() {2, "A", "MAIN", today.AddDays(-20), "R", "P", "STOCK", 500D},
+                                       New Object() {3, "C", "MAIN", today.AddDays(-14), "I", "J", "STOCK", -5D}},
+                                      {New Object() {1, "A", "Q", today.AddDays(7), 50D}, New Object() {2, "B", "Q", today.AddDays(10), 40D}, New Object() {3, "B", "R", today.AddDays(10), 99D}})
         _service = New IDOService(data)
         Dim options As New Options() With {.IdoServerName = _service.Host, .IdoServerConfig = "", .IdoUsername = "sa", .IdoPassword = "demo", .IdoConfig = "DEMO",
                                            .SimServiceLevel = "95%", .ItemCount = RecordCountEnum.All, .RunCount = 0, .LicenseKey = ""}
     End Sub
+
+    ''' <summary>
+    ''' The service's data: user sa, configuration DEMO, warehouse MAIN and the items, stock, material
+    ''' transactions and planned demand given.
+    ''' </summary>
+    Private Shared Function NewData(items()() As Object, stock()() As Object, trans()() As Object, plans()() As Object) As DataSet
+        Dim data As New DataSet()
+        IDOService.AddTable(data, "Users", "UserName,Password", 1, {"sa", "demo"})
+        IDOService.AddTable(data, "Configurations", "Name", 1, {"DEMO"})
+        IDOService.AddTable(data, "SLInvParms", "ParmKey:Int32,DefWhse", 1, {0, "MAIN"})
+        IDOService.AddTable(data, "SLItems", "Item,Description,MatlType,PMTCode,UnitCost:Decimal,DaysSupply:Decimal,LeadTime:Int32,LowLevel:Int32,OrderMin:Decimal,OrderMult:Decimal,PlanCode,ProductCode,QtyUsedYtd:Decimal", 1, items)
+        IDOService.AddTable(data, "SLItemwhses", "Item,Whse,QtyOnHand:Decimal,QtyOrdered:Decimal,QtyTrans:Decimal,QtyWip:Decimal", 2, stock)
+        IDOService.AddTable(data, "SLPoitems", "PoNum,Item,Whse,Stat,RefType,QtyOrdered:Decimal", 1)
+        IDOService.AddTable(data, "SLMatltrans", "TransNum:Int32,Item,Whse,TransDate:DateTime,TransType,RefType,Loc,Qty:Decimal", 1, trans)
+        IDOService.AddTable(data, "SLPlanningDetails", "PlanId:Int32,Item,RcptRqmt,DueDate:DateTime,QtyReq:Decimal", 1, plans)
+        Return data
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.SetCurrentDirectory(_oldFolder)
@@ -164,18 +172,9 @@ Public Class SimulatorTests
         ' Usage in each of the last 12 weeks and demand in each of the next 3, mid-week; in
         ' December and in the first weeks of a year some of these weeks lie in another year.
         Dim midWeek As Date = Date.Today.AddDays(3 - (7 + Date.Today.DayOfWeek - Globalization.CultureInfo.CurrentCulture.DateTimeFormat.FirstDayOfWeek) Mod 7)
-        Dim data As New DataSet()
-        IDOService.AddTable(data, "Users", "UserName,Password", 1, {"sa", "demo"})
-        IDOService.AddTable(data, "Configurations", "Name", 1, {"DEMO"})
-        IDOService.AddTable(data, "SLInvParms", "ParmKey:Int32,DefWhse", 1, {0, "MAIN"})
-        IDOService.AddTable(data, "SLItems", "Item,Description,MatlType,PMTCode,UnitCost:Decimal,DaysSupply:Decimal,LeadTime:Int32,LowLevel:Int32,OrderMin:Decimal,OrderMult:Decimal,PlanCode,ProductCode,QtyUsedYtd:Decimal", 1,
-                            {"D", "Nut", "M", "P", 3D, 10D, 16, 1, 1D, 1D, "PLN", "FAST", 500D})
-        IDOService.AddTable(data, "SLItemwhses", "Item,Whse,QtyOnHand:Decimal,QtyOrdered:Decimal,QtyTrans:Decimal,QtyWip:Decimal", 2, {"D", "MAIN", 50D, 0D, 0D, 0D})
-        IDOService.AddTable(data, "SLPoitems", "PoNum,Item,Whse,Stat,RefType,QtyOrdered:Decimal", 1)
-        IDOService.AddTable(data, "SLMatltrans", "TransNum:Int32,Item,Whse,TransDate:DateTime,TransType,RefType,Loc,Qty:Decimal", 1,
-                            Enumerable.Range(1, 12).Select(Function(k) New Object() {k, "D", "MAIN", midWeek.AddDays(-7 * k), "I", "J", "STOCK", -k * 1D}).ToArray())
-        IDOService.AddTable(data, "SLPlanningDetails", "PlanId:Int32,Item,RcptRqmt,DueDate:DateTime,QtyReq:Decimal", 1,
-                            Enumerable.Range(1, 3).Select(Function(k) New Object() {k, "D", "Q", midWeek.AddDays(7 * k), 10D * k}).ToArray())
+        Dim data As DataSet = NewData({New Object() {"D", "Nut", "M", "P", 3D, 10D, 16, 1, 1D, 1D, "PLN", "FAST", 500D}}, {New Object() {"D", "MAIN", 50D, 0D, 0D, 0D}},
+                                      Enumerable.Range(1, 12).Select(Function(k) New Object() {k, "D", "MAIN", midWeek.AddDays(-7 * k), "I", "J", "STOCK", -k * 1D}).ToArray(),
+                                      Enumerable.Range(1, 3).Select(Function(k) New Object() {k, "D", "Q", midWeek.AddDays(7 * k), 10D * k}).ToArray())
         Using service As New IDOService(data)
             Run(New Options() With {.IdoServerName = service.Host})
         End Using
