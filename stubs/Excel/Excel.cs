@@ -4,6 +4,8 @@
 // validation lists); Workbooks.Open, Workbook.Save, SaveAs and Close read and write real .xlsx
 // files through ClosedXML. Application carries ProgId "Excel.Application", so CreateObject finds
 // it. Application.Ready is False only while the stand-in is told that a cell is being edited.
+// Application.Running counts the applications started and not yet quit, as the Excel processes
+// left running.
 using System;
 using System.Collections;
 using System.Collections.Generic;

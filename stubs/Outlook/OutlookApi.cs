@@ -3,7 +3,8 @@
 // setting of the program's .config, else OutlookStore under the user's local application data
 // (Application.StoreFolder changes it while the program runs). A profile is the directory
 // <store>/<profile>, its folders are directories below it, and a folder's views are files
-// <view name>.view.xml in its directory holding the view's XML.
+// <view name>.view.xml in its directory holding the view's XML. Application.Running counts the
+// applications started and not yet quit, as the Outlook processes left running.
 using System;
 using System.Collections;
 using System.Collections.Generic;
