@@ -460,7 +460,7 @@ Partial Public Class SimulationData
     End Class
 
     Public Class OutputDataRow
-        Inherits DataRow
+        Inherits WeekTimelineRow
 
         Friend Sub New(builder As DataRowBuilder)
             MyBase.New(builder)
@@ -960,123 +960,6 @@ Partial Public Class SimulationData
                 Me("Excess_Inventory_Cost") = value
             End Set
         End Property
-
-        Public Property Week1 As Decimal
-            Get
-                Return CDec(Me("Week1"))
-            End Get
-            Set(value As Decimal)
-                Me("Week1") = value
-            End Set
-        End Property
-
-        Public Property Week2 As Decimal
-            Get
-                Return CDec(Me("Week2"))
-            End Get
-            Set(value As Decimal)
-                Me("Week2") = value
-            End Set
-        End Property
-
-        Public Property Week3 As Decimal
-            Get
-                Return CDec(Me("Week3"))
-            End Get
-            Set(value As Decimal)
-                Me("Week3") = value
-            End Set
-        End Property
-
-        Public Property Week4 As Decimal
-            Get
-                Return CDec(Me("Week4"))
-            End Get
-            Set(value As Decimal)
-                Me("Week4") = value
-            End Set
-        End Property
-
-        Public Property Week5 As Decimal
-            Get
-                Return CDec(Me("Week5"))
-            End Get
-            Set(value As Decimal)
-                Me("Week5") = value
-            End Set
-        End Property
-
-        Public Property Week6 As Decimal
-            Get
-                Return CDec(Me("Week6"))
-            End Get
-            Set(value As Decimal)
-                Me("Week6") = value
-            End Set
-        End Property
-
-        Public Property Week7 As Decimal
-            Get
-                Return CDec(Me("Week7"))
-            End Get
-            Set(value As Decimal)
-                Me("Week7") = value
-            End Set
-        End Property
-
-        Public Property Week8 As Decimal
-            Get
-                Return CDec(Me("Week8"))
-            End Get
-            Set(value As Decimal)
-                Me("Week8") = value
-            End Set
-        End Property
-
-        Public Property Week9 As Decimal
-            Get
-                Return CDec(Me("Week9"))
-            End Get
-            Set(value As Decimal)
-                Me("Week9") = value
-            End Set
-        End Property
-
-        Public Property Week10 As Decimal
-            Get
-                Return CDec(Me("Week10"))
-            End Get
-            Set(value As Decimal)
-                Me("Week10") = value
-            End Set
-        End Property
-
-        Public Property Week11 As Decimal
-            Get
-                Return CDec(Me("Week11"))
-            End Get
-            Set(value As Decimal)
-                Me("Week11") = value
-            End Set
-        End Property
-
-        Public Property Week12 As Decimal
-            Get
-                Return CDec(Me("Week12"))
-            End Get
-            Set(value As Decimal)
-                Me("Week12") = value
-            End Set
-        End Property
-
-        Public Property Week13 As Decimal
-            Get
-                Return CDec(Me("Week13"))
-            End Get
-            Set(value As Decimal)
-                Me("Week13") = value
-            End Set
-        End Property
     End Class
 
     Public Class OutputTotalsDataTable
@@ -1101,7 +984,7 @@ Partial Public Class SimulationData
     End Class
 
     Public Class OutputTotalsRow
-        Inherits DataRow
+        Inherits WeekTimelineRow
 
         Friend Sub New(builder As DataRowBuilder)
             MyBase.New(builder)
@@ -1214,6 +1097,17 @@ Partial Public Class SimulationData
                 Me("ExcessInventoryCost") = value
             End Set
         End Property
+    End Class
+
+    ''' <summary>
+    ''' A row that ends in the 13-week excess timeline: a row of OutputData or OutputTotals.
+    ''' </summary>
+    Public MustInherit Class WeekTimelineRow
+        Inherits DataRow
+
+        Protected Sub New(builder As DataRowBuilder)
+            MyBase.New(builder)
+        End Sub
 
         Public Property Week1 As Decimal
             Get
