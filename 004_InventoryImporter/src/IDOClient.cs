@@ -5,7 +5,6 @@ using System.Xml.Linq;
 using System.IO;
 using System.Linq;
 using System;
-using System.Runtime.CompilerServices;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 
@@ -46,14 +45,14 @@ namespace InventoryImporter
                 {
                     switch (dr.RowState)
                     {
-                        case var @case when @case == DataRowState.Added:
-                        case var case1 when case1 == DataRowState.Modified:
+                        case DataRowState.Added:
+                        case DataRowState.Modified:
                             {
                                 itemdata.ID = dr["_ItemId"].ToString();
                                 break;
                             }
 
-                        case var case2 when case2 == DataRowState.Deleted:
+                        case DataRowState.Deleted:
                             {
                                 // A deleted row throws when its current version is read, so its ID
                                 // comes from the original version.
@@ -62,27 +61,26 @@ namespace InventoryImporter
                             }
                     }
                 }
-                // Operators.CompareString treats null as equal to an empty string, so a null or
-                // empty ID both ask the server to locate the row by its key properties.
-                if (Operators.CompareString(itemdata.ID, "", false) == 0)
+                // A null or empty ID both ask the server to locate the row by its key properties.
+                if (string.IsNullOrEmpty(itemdata.ID))
                     itemdata.UseKeys = "Y";
                 // Rows in any state other than Added, Modified or Deleted are still sent, with the
                 // action "None".
                 switch (dr.RowState)
                 {
-                    case var case3 when case3 == DataRowState.Added:
+                    case DataRowState.Added:
                         {
                             itemdata.Action = "Insert";
                             break;
                         }
 
-                    case var case4 when case4 == DataRowState.Modified:
+                    case DataRowState.Modified:
                         {
                             itemdata.Action = "Update";
                             break;
                         }
 
-                    case var case5 when case5 == DataRowState.Deleted:
+                    case DataRowState.Deleted:
                         {
                             itemdata.Action = "Delete";
                             break;
@@ -98,7 +96,7 @@ namespace InventoryImporter
                 foreach (DataColumn c in dr.Table.Columns)
                 {
                     // The identity column is carried in ID, never as a property.
-                    if (Operators.CompareString(c.ColumnName, "_ItemId", false) != 0)
+                    if (c.ColumnName != "_ItemId")
                     {
                         var prop = new UpdateCollectionRequestDataItemProperty()
                         {
@@ -109,14 +107,14 @@ namespace InventoryImporter
                         // receives the full set of values.
                         switch (dr.RowState)
                         {
-                            case var case6 when case6 == DataRowState.Added:
-                            case var case7 when case7 == DataRowState.Deleted:
+                            case DataRowState.Added:
+                            case DataRowState.Deleted:
                                 {
                                     prop.Modified = "Y";
                                     break;
                                 }
 
-                            case var case8 when case8 == DataRowState.Modified:
+                            case DataRowState.Modified:
                                 {
                                     prop.Modified = "Y";
                                     // On update, key and read-only columns are flagged unchanged
@@ -138,7 +136,7 @@ namespace InventoryImporter
                         // Every state other than Deleted reads the current version.
                         switch (dr.RowState)
                         {
-                            case var case9 when case9 == DataRowState.Deleted:
+                            case DataRowState.Deleted:
                                 {
                                     // Deleted rows only have an original version; a null original
                                     // value leaves s null.
@@ -156,7 +154,7 @@ namespace InventoryImporter
                         }
                         // A null value also counts as empty here, so null and empty values skip
                         // conversion and pass through unchanged.
-                        if (Operators.CompareString(s, "", false) != 0)
+                        if (!string.IsNullOrEmpty(s))
                         {
                             switch (type)
                             {
@@ -205,9 +203,9 @@ namespace InventoryImporter
 
                         // Single quotes are doubled in every value, whatever its type: "it's"
                         // becomes "it''s".
-                        if (s is not null && s is string ss && ss.Contains("'"))
+                        if (s is not null && s.Contains("'"))
                         {
-                            s = ss.Replace("'", "''");
+                            s = s.Replace("'", "''");
                         }
                         prop.Value = s;
                         itemdata.Properties.Add(prop);
@@ -217,11 +215,8 @@ namespace InventoryImporter
             }
             catch (System.Exception ex)
             {
-                // Records the error for the Visual Basic runtime and passes the same exception
-                // object on to the caller.
-                ProjectData.SetProjectError(ex);
-                System.Exception exx = ex;
-                throw exx;
+                // Passes the same exception object on to the caller.
+                throw ex;
             }
         }
 
@@ -253,7 +248,7 @@ namespace InventoryImporter
                         table.Columns.Add("_ItemId", typeof(string));
                     }
                     table.Rows[rownumber]["_ItemId"] = item.ID;
-                    for (int i = 0, loopTo = item.Properties.Count - 1; i <= loopTo; i++)
+                    for (int i = 0; i < item.Properties.Count; i++)
                     {
                         string name = item.Properties[i].Name;
                         object value = item.Properties[i].Value;
@@ -270,7 +265,7 @@ namespace InventoryImporter
                                 }
                                 // The local column's CLR type name decides whether a typed value
                                 // or formatted text is stored.
-                                var test = table.Columns[name].DataType.Name;
+                                var columnType = table.Columns[name].DataType.Name;
                                 switch (type)
                                 {
                                     case IDODataType.Date:
@@ -284,7 +279,7 @@ namespace InventoryImporter
                                                 // Date or DateTime columns get the DateTime value;
                                                 // other columns get text in "yyyy-MM-dd
                                                 // HH:mm:ss.fff".
-                                                if (Operators.CompareString(test, "Date", false) == 0 | Operators.CompareString(test, "DateTime", false) == 0)
+                                                if (columnType == "Date" || columnType == "DateTime")
                                                 {
                                                     table.Rows[rownumber][name] = date;
                                                 }
@@ -293,10 +288,8 @@ namespace InventoryImporter
                                                     table.Rows[rownumber][name] = date.ToString("yyyy-MM-dd HH:mm:ss.fff");
                                                 }
                                             }
-                                            catch (System.Exception ex)
+                                            catch (System.Exception)
                                             {
-                                                ProjectData.SetProjectError(ex);
-                                                ProjectData.ClearProjectError();
                                                 // do nothing
                                             }
 
@@ -308,12 +301,12 @@ namespace InventoryImporter
                                             // Non-numeric values go to the next property, not out
                                             // of the loop, so the rest of the item is still
                                             // written.
-                                            if (!Versioned.IsNumeric(RuntimeHelpers.GetObjectValue(value)))
+                                            if (!Versioned.IsNumeric(value))
                                                 continue;
                                             decimal number = Conversions.ToDecimal(value);
                                             // Only a Decimal column gets the number itself; other
                                             // columns get five-place text.
-                                            if (Operators.CompareString(test, "Decimal", false) == 0)
+                                            if (columnType == "Decimal")
                                             {
                                                 table.Rows[rownumber][name] = number;
                                             }
@@ -327,10 +320,10 @@ namespace InventoryImporter
 
                                     case IDODataType.Integer:
                                         {
-                                            if (!Versioned.IsNumeric(RuntimeHelpers.GetObjectValue(value)))
+                                            if (!Versioned.IsNumeric(value))
                                                 continue;
                                             int number = Conversions.ToInteger(value);
-                                            if (Operators.CompareString(test, "Int32", false) == 0)
+                                            if (columnType == "Int32")
                                             {
                                                 table.Rows[rownumber][name] = number;
                                             }
@@ -366,7 +359,7 @@ namespace InventoryImporter
                     }
 
                     // An empty CollectionID means there is no nested update to apply.
-                    if (item.NestedUpdate is not null && Operators.CompareString(item.NestedUpdate.CollectionID, "", false) != 0)
+                    if (item.NestedUpdate is not null && !string.IsNullOrEmpty(item.NestedUpdate.CollectionID))
                     {
                         foreach (var x in item.NestedUpdate.ItemList.Items)
                         {
@@ -379,9 +372,7 @@ namespace InventoryImporter
             }
             catch (System.Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                System.Exception exx = ex;
-                throw exx;
+                throw ex;
             }
         }
 
@@ -407,7 +398,7 @@ namespace InventoryImporter
                     throw new System.Exception("IDO DataTable missing or no data supplied.");
                 }
                 // The table name is used as the collection name, so a blank name cannot be sent.
-                if (Operators.CompareString(ido.TableName.Trim(), "", false) == 0)
+                if (string.IsNullOrEmpty(ido.TableName.Trim()))
                 {
                     throw new System.Exception("IDO DataTable not named.");
                 }
@@ -419,7 +410,7 @@ namespace InventoryImporter
                 }
                 // RefreshAfterUpdate "Y" asks the server to return the saved values, which the
                 // response loop below writes back into the rows.
-                var LoadRequestParameters = new UpdateCollectionRequest()
+                var updateRequest = new UpdateCollectionRequest()
                 {
                     ProtocolVersion = _protocolVersion,
                     SessionID = _sessionID,
@@ -466,7 +457,7 @@ namespace InventoryImporter
                 {
                     // Detached and unchanged rows are not sent. Their index positions are still
                     // counted, so ItemNo always equals the row's index.
-                    if (dr.RowState == DataRowState.Detached | dr.RowState == DataRowState.Unchanged)
+                    if (dr.RowState == DataRowState.Detached || dr.RowState == DataRowState.Unchanged)
                         continue; // skip unchanged or invalid rows.
                     int rownumber = ido.Rows.IndexOf(dr);
                     var itemdata = new UpdateCollectionRequestDataItem()
@@ -479,25 +470,25 @@ namespace InventoryImporter
                     {
                         switch (dr.RowState)
                         {
-                            case var @case when @case == DataRowState.Added:
-                            case var case1 when case1 == DataRowState.Modified:
+                            case DataRowState.Added:
+                            case DataRowState.Modified:
                                 {
                                     itemdata.ID = dr["_ItemId"].ToString();
                                     break;
                                 }
 
-                            case var case2 when case2 == DataRowState.Deleted:
+                            case DataRowState.Deleted:
                                 {
                                     itemdata.ID = dr["_ItemId", DataRowVersion.Original].ToString();
                                     break;
                                 }
                         }
                     }
-                    if (Operators.CompareString(itemdata.ID, "", false) == 0)
+                    if (string.IsNullOrEmpty(itemdata.ID))
                         itemdata.UseKeys = "Y";
                     switch (dr.RowState)
                     {
-                        case var case3 when case3 == DataRowState.Added:
+                        case DataRowState.Added:
                             {
                                 itemdata.Action = "Insert";
                                 // An insert always sends an empty ID even when _ItemId has a
@@ -506,13 +497,13 @@ namespace InventoryImporter
                                 break;
                             }
 
-                        case var case4 when case4 == DataRowState.Modified:
+                        case DataRowState.Modified:
                             {
                                 itemdata.Action = "Update";
                                 break;
                             }
 
-                        case var case5 when case5 == DataRowState.Deleted:
+                        case DataRowState.Deleted:
                             {
                                 itemdata.Action = "Delete";
                                 break;
@@ -527,7 +518,7 @@ namespace InventoryImporter
                     itemdata.Properties = new List<UpdateCollectionRequestDataItemProperty>();
                     foreach (DataColumn c in ido.Columns)
                     {
-                        if (Operators.CompareString(c.ColumnName, "_ItemId", false) != 0)
+                        if (c.ColumnName != "_ItemId")
                         {
                             var prop = new UpdateCollectionRequestDataItemProperty()
                             {
@@ -536,14 +527,14 @@ namespace InventoryImporter
                             };
                             switch (dr.RowState)
                             {
-                                case var case6 when case6 == DataRowState.Added:
-                                case var case7 when case7 == DataRowState.Deleted:
+                                case DataRowState.Added:
+                                case DataRowState.Deleted:
                                     {
                                         prop.Modified = "Y";
                                         break;
                                     }
 
-                                case var case8 when case8 == DataRowState.Modified:
+                                case DataRowState.Modified:
                                     {
                                         prop.Modified = "Y";
                                         // A key column is never flagged as modified on update.
@@ -562,7 +553,7 @@ namespace InventoryImporter
                             string s = null;
                             switch (dr.RowState)
                             {
-                                case var case9 when case9 == DataRowState.Deleted:
+                                case DataRowState.Deleted:
                                     {
                                         if (dr.HasVersion(DataRowVersion.Original) && !dr.IsNull(c, DataRowVersion.Original))
                                             s = dr[c, DataRowVersion.Original].ToString();
@@ -571,42 +562,33 @@ namespace InventoryImporter
 
                                 // Rows in other states leave s null, so the property is sent with
                                 // no value.
-                                case var case10 when case10 == DataRowState.Added || case10 == DataRowState.Modified:
+                                case DataRowState.Added or DataRowState.Modified:
                                     {
                                         if (dr.IsNull(c)) break;
                                         s = dr[c].ToString();
                                         break;
                                     }
                             }
-                            if (Operators.CompareString(s, "", false) != 0)
+                            if (!string.IsNullOrEmpty(s))
                             {
                                 switch (type)
                                 {
                                     case IDODataType.Date:
                                         {
                                             if (Information.IsDate(s))
-                                            {
-                                                DateTime dt = Conversions.ToDate(s);
-                                                s = dt.ToString("yyyyMMdd HH:mm:ss.fff");
-                                            }
+                                                s = Conversions.ToDate(s).ToString("yyyyMMdd HH:mm:ss.fff");
                                             break;
                                         }
                                     case IDODataType.Decimal:
                                         {
                                             if (Versioned.IsNumeric(s))
-                                            {
-                                                decimal number = Conversions.ToDecimal(s);
-                                                s = number.ToString("0.00000");
-                                            }
+                                                s = Conversions.ToDecimal(s).ToString("0.00000");
                                             break;
                                         }
                                     case IDODataType.Integer:
                                         {
                                             if (Versioned.IsNumeric(s))
-                                            {
-                                                int number = Conversions.ToInteger(s);
-                                                s = number.ToString();
-                                            }
+                                                s = Conversions.ToInteger(s).ToString();
                                             break;
                                         }
                                     case IDODataType.String:
@@ -624,32 +606,31 @@ namespace InventoryImporter
 
                             // Quote doubling runs after type conversion, so it applies to string
                             // results only in practice, but covers every type.
-                            if (s is not null && s is string ss && ss.Contains("'"))
+                            if (s is not null && s.Contains("'"))
                             {
-                                s = ss.Replace("'", "''");
+                                s = s.Replace("'", "''");
                             }
-                            prop.Value = s == null ? null : s.ToString();
+                            prop.Value = s;
                             itemdata.Properties.Add(prop);
                         }
                     }
-                    LoadRequestParameters.RequestHeader.RequestData.UpdateCollection.ItemList.Items.Add(itemdata);
-                    rownumber += 1;
+                    updateRequest.RequestHeader.RequestData.UpdateCollection.ItemList.Items.Add(itemdata);
                 }
 
                 // The request is serialized to a memory stream and reloaded as an XDocument. The
                 // stream must be rewound before loading, or Load would read from its end.
-                var xs = new XmlSerializer(typeof(UpdateCollectionRequest));
-                XDocument co = null;
+                var serializer = new XmlSerializer(typeof(UpdateCollectionRequest));
+                XDocument request = null;
                 using (var stream = new MemoryStream())
                 {
-                    xs.Serialize(stream, LoadRequestParameters);
+                    serializer.Serialize(stream, updateRequest);
                     stream.Flush();
                     stream.Seek(0L, System.IO.SeekOrigin.Begin);
-                    co = XDocument.Load(stream);
+                    request = XDocument.Load(stream);
                 }
 
                 // Send update request.
-                var result = GetWebResponse<UpdateCollectionResponse>(_url, co);
+                var result = GetWebResponse<UpdateCollectionResponse>(_url, request);
                 // A null result and a non-empty ErrorInfo message both abort before any row is
                 // touched, so no row's state changes on failure.
                 if (result is null)
@@ -680,7 +661,7 @@ namespace InventoryImporter
                             ido.Columns.Add("_ItemId", typeof(string));
                         }
                         ido.Rows[rownumber]["_ItemId"] = item.ID;
-                        for (int i = 0, loopTo = item.Properties.Count - 1; i <= loopTo; i++)
+                        for (int i = 0; i < item.Properties.Count; i++)
                         {
                             string name = item.Properties[i].Name;
                             object value = item.Properties[i].Value;
@@ -696,7 +677,7 @@ namespace InventoryImporter
                                     }
                                     // The column's CLR type name decides whether a typed value or
                                     // text is stored.
-                                    var test = ido.Columns[name].DataType.Name;
+                                    var columnType = ido.Columns[name].DataType.Name;
                                     switch (type)
                                     {
                                         case IDODataType.Date:
@@ -707,7 +688,7 @@ namespace InventoryImporter
                                                     // ignored, so the column keeps the value that was
                                                     // sent.
                                                     var date = DateTime.ParseExact(value.ToString(), "yyyyMMdd HH:mm:ss.fff", System.Globalization.CultureInfo.CurrentCulture);
-                                                    if (Operators.CompareString(test, "Date", false) == 0 | Operators.CompareString(test, "DateTime", false) == 0)
+                                                    if (columnType == "Date" || columnType == "DateTime")
                                                     {
                                                         ido.Rows[rownumber][name] = date;
                                                     }
@@ -716,10 +697,8 @@ namespace InventoryImporter
                                                         ido.Rows[rownumber][name] = date.ToString("yyyy-MM-dd HH:mm:ss.fff");
                                                     }
                                                 }
-                                                catch (System.Exception ex)
+                                                catch (System.Exception)
                                                 {
-                                                    ProjectData.SetProjectError(ex);
-                                                    ProjectData.ClearProjectError();
                                                     // do nothing
                                                 }
 
@@ -730,10 +709,10 @@ namespace InventoryImporter
                                             {
                                                 // Non-numeric values go to the next property, and
                                                 // the remaining properties are still written.
-                                                if (!Versioned.IsNumeric(RuntimeHelpers.GetObjectValue(value)))
+                                                if (!Versioned.IsNumeric(value))
                                                     continue;
                                                 decimal number = Conversions.ToDecimal(value);
-                                                if (Operators.CompareString(test, "Decimal", false) == 0)
+                                                if (columnType == "Decimal")
                                                 {
                                                     ido.Rows[rownumber][name] = number;
                                                 }
@@ -747,10 +726,10 @@ namespace InventoryImporter
 
                                         case IDODataType.Integer:
                                             {
-                                                if (!Versioned.IsNumeric(RuntimeHelpers.GetObjectValue(value)))
+                                                if (!Versioned.IsNumeric(value))
                                                     continue;
                                                 int number = Conversions.ToInteger(value);
-                                                if (Operators.CompareString(test, "Int32", false) == 0)
+                                                if (columnType == "Int32")
                                                 {
                                                     ido.Rows[rownumber][name] = number;
                                                 }
@@ -792,11 +771,8 @@ namespace InventoryImporter
             }
             catch (System.Exception ex)
             {
-                // The same exception object is passed on after the Visual Basic runtime records
-                // it.
-                ProjectData.SetProjectError(ex);
-                System.Exception exx = ex;
-                throw exx;
+                // The same exception object is passed on.
+                throw ex;
             }
         }
 
@@ -873,7 +849,7 @@ namespace InventoryImporter
                 {
                     // Values are copied by position. Extra returned parameters are dropped, and
                     // arguments past the returned count keep their input values.
-                    for (int i = 0, loopTo = result.ResponseHeader.ResponseData.Parameters.Parameters.Count - 1; i <= loopTo; i++)
+                    for (int i = 0; i < result.ResponseHeader.ResponseData.Parameters.Parameters.Count; i++)
                     {
                         if (i < args.Length)
                         {
@@ -885,9 +861,7 @@ namespace InventoryImporter
             }
             catch (System.Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                System.Exception exx = ex;
-                throw exx;
+                throw ex;
             }
         }
 
@@ -922,14 +896,11 @@ namespace InventoryImporter
                     return cols.Contains(collection.Trim().ToLower());
                 }
             }
-            catch (System.Exception ex)
+            catch (System.Exception)
             {
                 // Any failure, including a failed load or a lost session, reports the collection
                 // as unusable instead of throwing.
-                ProjectData.SetProjectError(ex);
-                bool flag = false;
-                ProjectData.ClearProjectError();
-                return flag;
+                return false;
             }
 
             // An empty collection list also returns false.
