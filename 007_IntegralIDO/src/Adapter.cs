@@ -33,8 +33,7 @@ namespace Integral.IDO
         {
             get
             {
-                var tmpCFG = GetServiceConfigs();
-                return tmpCFG;
+                return GetServiceConfigs();
             }
         }
 
@@ -45,9 +44,8 @@ namespace Integral.IDO
                 try
                 {
                     // The collection list is loaded without filter or cap, sorted by name.
-                    var dt = Load("IDOCollections", "CollectionName,CollectionDesc,RevisionNo,RevisionDate,DevelopmentFlag,RowPointer",
-                                 "", "CollectionName", 0);
-                    return dt;
+                    return Load("IDOCollections", "CollectionName,CollectionDesc,RevisionNo,RevisionDate,DevelopmentFlag,RowPointer",
+                                "", "CollectionName", 0);
                 }
                 catch (Exception ex)
                 {
@@ -174,7 +172,7 @@ namespace Integral.IDO
                 {
                     // A name like "x!Table" reads the column list of the table after the "!". Only
                     // the second segment is used.
-                    var table = idoName.Split(Convert.ToChar("!"))[1];
+                    var table = idoName.Split('!')[1];
 
                     dt.Columns.Add("PropertyName", typeof(string));
                     dt.Columns.Add("PropertyType", typeof(int));
@@ -197,7 +195,7 @@ namespace Integral.IDO
                         // Rows built from the table columns all report type 0 (BoundToColumn),
                         // with fixed defaults for the other fields, so both branches return the
                         // same column set.
-                        newdr["PropertyType"] = 0;
+                        newdr["PropertyType"] = (int)IDOPropertyType.BoundToColumn;
                         newdr["ColumnName"] = dr["ColumnName"].ToString();
                         newdr["EffectiveDataType"] = dr["BaseType"].ToString();
                         // A precision or scale that is null or not numeric becomes 0.
@@ -436,7 +434,7 @@ namespace Integral.IDO
                     // stored id.
                     item.ItemID = Tools.GetRecordId(parentTable.Rows[n], n);
 
-                    if (item.Action == UpdateAction.Delete | item.Action == UpdateAction.Update)
+                    if (item.Action == UpdateAction.Delete || item.Action == UpdateAction.Update)
                     {
                         // Update and delete must name an existing record, so a missing id stops
                         // the whole request before anything is sent.
@@ -548,7 +546,7 @@ namespace Integral.IDO
                 {
                     // Output parameters are written back into args in place by position. Extra
                     // returned values are dropped, and a null args sends and receives nothing.
-                    for (int n = 0; n <= response.Parameters.Count - 1; n++)
+                    for (int n = 0; n < response.Parameters.Count; n++)
                     {
                         if (n < args.Length)
                         {
@@ -700,7 +698,7 @@ namespace Integral.IDO
                 request.IDOName = ido.TableName;
                 request.RefreshAfterUpdate = true;
 
-                for (int n = 0; n <= ido.Rows.Count - 1; n++)
+                for (int n = 0; n < ido.Rows.Count; n++)
                 {
                     IDOUpdateItem item = new IDOUpdateItem();
 
@@ -722,7 +720,7 @@ namespace Integral.IDO
 
                     item.ItemID = Tools.GetRecordId(ido.Rows[n], n); 
 
-                    if (item.Action == UpdateAction.Update | item.Action == UpdateAction.Delete)
+                    if (item.Action == UpdateAction.Update || item.Action == UpdateAction.Delete)
                     {
                         if (string.IsNullOrEmpty(item.ItemID))
                         {
@@ -735,7 +733,7 @@ namespace Integral.IDO
                     {
                         if (ido.Rows[n].IsNull(column, version) == false)
                         {
-                            if (ido.Rows[n].RowState == DataRowState.Added | ido.Rows[n].RowState == DataRowState.Deleted)
+                            if (ido.Rows[n].RowState == DataRowState.Added || ido.Rows[n].RowState == DataRowState.Deleted)
                             {
                                 item.Properties.Add(column.ColumnName, ido.Rows[n][column, version].ToString(), true);
                             }
@@ -782,11 +780,10 @@ namespace Integral.IDO
                 if (string.IsNullOrEmpty(idoFilter)) idoFilter = ""; 
                 if (string.IsNullOrEmpty(idoOrderBy)) idoOrderBy = ""; 
                 if (string.IsNullOrEmpty(idoLoadMethod)) idoLoadMethod = ""; 
-                if (idoRecordCap == null) idoRecordCap = null;
                 if (idoRecordCap == null) idoRecordCap = 0;
 
                 // Strip out the extra spaces from the idoFields
-                string[] arrFields = idoFields.Split(Convert.ToChar(","));
+                string[] arrFields = idoFields.Split(',');
                 // Fields are trimmed so "A, B ,C" becomes "A,B,C". The trimmed list is also used
                 // for the column names, so columns match property names.
                 for (int i = 0; i <= arrFields.GetUpperBound(0); i++)
@@ -824,7 +821,7 @@ namespace Integral.IDO
                 {
                     // Values are copied back by position. Entries beyond the caller's array are
                     // dropped, and unreturned positions keep their input.
-                    for (int n = 0; n <= response.CustomLoadMethod.Parameters.Count - 1; n++)
+                    for (int n = 0; n < response.CustomLoadMethod.Parameters.Count; n++)
                     {
                         if (n < idoLoadArguments.Length)
                         {
@@ -834,9 +831,7 @@ namespace Integral.IDO
                 }
 
                 // CONVERT THIS TO A DATATABLE
-                DataTable dt = ConvertToDataTable(idoName, propList, response);
-
-                return dt;
+                return ConvertToDataTable(idoName, propList, response);
             }
             catch (Exception ex)
             {
@@ -872,7 +867,7 @@ namespace Integral.IDO
                     {
                         throw new Exception(sessionResponse.Responses[0].ErrorInfo.Message);
                     }
-                };
+                }
 
 
                 OpenSessionResponseData openSessionResponse = OpenSessionResponseData.FromResponseData(sessionResponse.Responses[0].ResponseData);
@@ -908,7 +903,6 @@ namespace Integral.IDO
                         throw new Exception(response.Responses[0].ErrorInfo.Message);
                     }
                 }
-                ;
 
                 // Only one request is placed in the envelope, so only the first response is read.
                 return response.Responses[0].ResponseData;
@@ -950,7 +944,7 @@ namespace Integral.IDO
             try
             {
                 StringBuilder url = new StringBuilder();
-                if ((_isHTTPS == true))
+                if (_isHTTPS)
                 {
                     url.Append("https://");
                 }
@@ -980,7 +974,7 @@ namespace Integral.IDO
             try
             {
                 StringBuilder url = new StringBuilder();
-                if ((_isHTTPS == true))
+                if (_isHTTPS)
                 {
                     url.Append("https://");
                 }
@@ -1010,7 +1004,7 @@ namespace Integral.IDO
         {
             try
             {
-                List<string> tmpCFG = new List<string>();
+                List<string> configNames = new List<string>();
 
                 string url = GetConfigServiceURL();
 
@@ -1019,10 +1013,10 @@ namespace Integral.IDO
 
                 foreach (var config in configs)
                 {
-                    tmpCFG.Add(config.Name); 
+                    configNames.Add(config.Name); 
                 }
 
-                return tmpCFG.ToArray(); 
+                return configNames.ToArray(); 
             }
             catch (Exception ex)
             {
@@ -1043,7 +1037,7 @@ namespace Integral.IDO
             try
             {
                 // SPLIT THE FIELDS
-                string[] arrFields = idoFields.Split(Convert.ToChar(","));                
+                string[] arrFields = idoFields.Split(',');                
 
                 DataTable dt = new DataTable(idoName);
 
@@ -1051,18 +1045,18 @@ namespace Integral.IDO
                 {
                     // Every column is typed string whatever the server type, so callers convert
                     // values themselves.
-                    var col = dt.Columns.Add(strField, typeof(string));
+                    dt.Columns.Add(strField, typeof(string));
                 }
 
                 if ((response.Items.Count > 0))
                 {
-                    for (int i = 0; i <= response.Items.Count - 1; i++)
+                    for (int i = 0; i < response.Items.Count; i++)
                     {
                         var dr = dt.NewRow();
 
                         Tools.SetRecordId(dr, response.Items[i].ItemID, i); 
 
-                        for (int j = 0; j <= response.Items[i].PropertyValues.Count - 1; j++)
+                        for (int j = 0; j < response.Items[i].PropertyValues.Count; j++)
                         {
                             // Values are matched to columns by position, so they must come back in
                             // the order of the property list sent. An item with more values than
@@ -1102,14 +1096,14 @@ namespace Integral.IDO
 
                 if (response.Items.Count > 0)
                 {
-                    for (int i = 0; i <= response.Items.Count - 1; i++)
+                    for (int i = 0; i < response.Items.Count; i++)
                     {
                         var dr = tbl.NewRow();
 
                         Tools.SetRecordId(dr, response.Items[i].ItemID, i); 
 
                         // TRANSFORM
-                        for (int j = 0; j <= response.Items[i].Properties.Count - 1; j++)
+                        for (int j = 0; j < response.Items[i].Properties.Count; j++)
                         {
                             // Returned properties without a matching column are ignored, so the
                             // rebuilt table never gains columns.
@@ -1153,13 +1147,13 @@ namespace Integral.IDO
                     // TRANSFORM
                     if (response.Items.Count > 0)
                     {
-                        for (int i = 0; i <= response.Items.Count - 1; i++)
+                        for (int i = 0; i < response.Items.Count; i++)
                         {
                             var dr = tbl.NewRow();
 
                             Tools.SetRecordId(dr, response.Items[i].ItemID, i);
 
-                            for (int j = 0; j <= response.Items[i].Properties.Count - 1; j++)
+                            for (int j = 0; j < response.Items[i].Properties.Count; j++)
                             {
                                 if (tbl.Columns.Contains(response.Items[i].Properties[j].Name))
                                 {
@@ -1226,9 +1220,9 @@ namespace Integral.IDO
                     return null; 
                 }
                 
-                UpdateCollectionRequestData o = new UpdateCollectionRequestData();
-                o.IDOName = rows[0].Table.TableName;
-                o.RefreshAfterUpdate = true;
+                UpdateCollectionRequestData childRequest = new UpdateCollectionRequestData();
+                childRequest.IDOName = rows[0].Table.TableName;
+                childRequest.RefreshAfterUpdate = true;
 
                 // Add the required LinkProp
                 PropertyPair prop = new PropertyPair();
@@ -1237,12 +1231,12 @@ namespace Integral.IDO
                 prop.ParentProperty = rel.ParentColumns[0].ColumnName;
                 prop.ChildProperty = rel.ChildColumns[0].ColumnName; 
 
-                List<PropertyPair> pLst = new List<PropertyPair>();
-                pLst.Add(prop); 
+                List<PropertyPair> linkBy = new List<PropertyPair>();
+                linkBy.Add(prop); 
 
-                o.LinkBy = pLst.ToArray(); 
+                childRequest.LinkBy = linkBy.ToArray(); 
 
-                for (int n = 0; n <= rows.Length - 1; n++)
+                for (int n = 0; n < rows.Length; n++)
                 {
                     IDOUpdateItem item = new IDOUpdateItem();
 
@@ -1267,7 +1261,7 @@ namespace Integral.IDO
                     int rowIndex = rows[n].Table.Rows.IndexOf(rows[n]);
                     item.ItemID = Tools.GetRecordId(rows[n], rowIndex);
 
-                    if (item.Action == UpdateAction.Delete | item.Action == UpdateAction.Update)
+                    if (item.Action == UpdateAction.Delete || item.Action == UpdateAction.Update)
                     {
                         if (string.IsNullOrEmpty(item.ItemID)) throw new Exception("IDOItem.ItemID field is required to make updates to existing data.");
                     }
@@ -1277,7 +1271,7 @@ namespace Integral.IDO
                     {
                         if (rows[n].IsNull(column, version) == false)
                         {
-                            if (rows[n].RowState == DataRowState.Added | rows[n].RowState == DataRowState.Deleted)
+                            if (rows[n].RowState == DataRowState.Added || rows[n].RowState == DataRowState.Deleted)
                             {
                                 item.Properties.Add(column.ColumnName, rows[n][column, version].ToString(), true);
                             }
@@ -1292,21 +1286,19 @@ namespace Integral.IDO
                     // are nested inside the child item.
                     foreach (DataRelation relIn in rows[n].Table.ChildRelations)
                     {
-                        rel = relIn; 
-
-                        if (ChildRows(rows[n], rel) != null)
+                        if (ChildRows(rows[n], relIn) != null)
                         {
-                            item.AddNestedUpdate(AddChildUpdateCollections(rows[n], rel));
+                            item.AddNestedUpdate(AddChildUpdateCollections(rows[n], relIn));
                         }
                     }
 
                     if (item.Properties.Count > 0)
                     {
-                        o.Items.Add(item);
+                        childRequest.Items.Add(item);
                     }
                 }
 
-                return o; 
+                return childRequest; 
             }
             catch (Exception ex)
             {
@@ -1349,7 +1341,7 @@ namespace Integral.IDO
                     {
                         throw new Exception(sessionResponse.Responses[0].ErrorInfo.Message);
                     }
-                };
+                }
 
 
                 OpenSessionResponseData openSessionResponse = OpenSessionResponseData.FromResponseData(sessionResponse.Responses[0].ResponseData);
@@ -1509,8 +1501,7 @@ namespace Integral.IDO
             {
                 // Parsing goes through decimal so "12.00" is accepted. Convert.ToInt32 rounds half
                 // to even, so 2.5 gives 2 and 3.5 gives 4.
-                decimal dtmp = Convert.ToDecimal(value);
-                return Convert.ToInt32(dtmp);
+                return Convert.ToInt32(Convert.ToDecimal(value));
             }
             catch (Exception ex)
             {
