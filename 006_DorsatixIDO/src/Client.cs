@@ -365,9 +365,9 @@ namespace Dorsatix.IDO
       {
         if (heartbeatQueued)
         {
-      heartbeatQueued = false;
+          heartbeatQueued = false;
           HeartPulse();
-      }
+        }
       }
       
       return responseEnvelope.Responses[0];
@@ -375,9 +375,9 @@ namespace Dorsatix.IDO
     
     private void StartHeartbeat(int pulseMinutes)
     {
-      if (EnableHeartbeat==true && pulseMinutes >= 1)
+      if (EnableHeartbeat && pulseMinutes >= 1)
       {
-        heartbeatTimer = heartbeatTimer = new System.Timers.Timer(MILLISECONDS_IN_MINUTE*pulseMinutes);
+        heartbeatTimer = new System.Timers.Timer(MILLISECONDS_IN_MINUTE*pulseMinutes);
         heartbeatTimer.Elapsed += new System.Timers.ElapsedEventHandler(HeartbeatTimerElapsed);
         HeartPulse();
         heartbeatTimer.Start();
@@ -1384,9 +1384,9 @@ namespace Dorsatix.IDO
         }
 
         // Handle culture info, if present
-        XmlNode node2 = doc.SelectSingleNode("/session/@culture");
-        if (!String.IsNullOrEmpty(node2.Value))
-          cultureInfo = CultureInfo.GetCultureInfo(node2.Value);
+        XmlNode cultureNode = doc.SelectSingleNode("/session/@culture");
+        if (!String.IsNullOrEmpty(cultureNode.Value))
+          cultureInfo = CultureInfo.GetCultureInfo(cultureNode.Value);
       }
       catch (Exception ex)
       {
