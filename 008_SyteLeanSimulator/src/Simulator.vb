@@ -751,7 +751,6 @@ Public Class Simulator
     ''' </summary>
     Private Function CalcBufferActionQty(BufferStatus As String, OnHandQty As Decimal, OnOrderQty As Decimal, MaxSupply As Decimal, ADU As Decimal, LeadTime As Decimal, Item As String, Whse As String, OrderMin As Decimal, OrderMult As Decimal) As Decimal
         Dim result As Decimal = 0
-        Dim currDate As DateTime = DateTime.Now()
         Dim tempTotal As Decimal = OnHandQty + OnOrderQty
         Select Case BufferStatus.ToUpperInvariant
             Case "EXCESS" : result = tempTotal - MaxSupply
@@ -872,7 +871,6 @@ Public Class Simulator
 
 
             Dim whereprefix As String
-            Dim whereFull As String
             'perform calculations on simulation data
             If _canceled Then Throw New Exception("Simulation was canceled.")
 
@@ -882,11 +880,10 @@ Public Class Simulator
                     "(TransType <> 'T' OR (Qty < 0 AND Loc <> 'TRANSIT')) AND " &
                     "(TransType <> 'G' OR RefType = 'F') AND " &
                     "(TransType <> 'W' OR (RefType <> 'P' and RefType <> 'R')) "
-            whereFull = whereprefix
 
 
 
-            Dim dt As DataTable = _ido.Load("SLMatltrans", "TransDate,Qty", whereFull, "TransDate", 0)
+            Dim dt As DataTable = _ido.Load("SLMatltrans", "TransDate,Qty", whereprefix, "TransDate", 0)
             For Each dr As DataRow In dt.Rows
                 ' A Date compared with Nothing is compared with Date.MinValue, so rows whose date
                 ' came back as that default are skipped.
@@ -979,27 +976,27 @@ Public Class Simulator
             Next
 
 
-            Dim adduDelta As Decimal = 0
+            Dim aduDelta As Decimal = 0
             If histADU = 0 Or futureADU - histADU = 0 Then
-                adduDelta = 0
+                aduDelta = 0
             Else
                 ' This is the relative change from history to future. Example: history 2.0 and
                 ' future 2.5 give 0.25, which falls in the <= 0.3 band below. A zero history ADU
                 ' is guarded so the division never sees zero.
-                adduDelta = Math.Abs((futureADU - histADU) / histADU)
+                aduDelta = Math.Abs((futureADU - histADU) / histADU)
             End If
-            _log.Add(".   ADU delta: " & (CDbl(adduDelta) * 100D).ToString("0.00") & "%")
+            _log.Add(".   ADU delta: " & (CDbl(aduDelta) * 100D).ToString("0.00") & "%")
 
             ' In every band the history and future weights add up to 1.0, and larger changes lean
             ' harder on the future. Example: 0.4 x 2.0 + 0.6 x 2.5 = 2.3. A delta of 0, from no
             ' history or no change, uses the future ADU alone.
-            If adduDelta = 0 Then
+            If aduDelta = 0 Then
                 calcADU = futureADU
-            ElseIf adduDelta <= _wtPctChange0 Then
+            ElseIf aduDelta <= _wtPctChange0 Then
                 calcADU = (_wtHistory0 * histADU) + (_wtFuture0 * futureADU)
-            ElseIf adduDelta <= _wtPctChange1 Then
+            ElseIf aduDelta <= _wtPctChange1 Then
                 calcADU = (_wtHistory1 * histADU) + (_wtFuture1 * futureADU)
-            ElseIf adduDelta <= _wtPctChange2 Then
+            ElseIf aduDelta <= _wtPctChange2 Then
                 calcADU = (_wtHistory2 * histADU) + (_wtFuture2 * futureADU)
             Else
                 calcADU = (_wtHistory3 * histADU) + (_wtFuture3 * futureADU)
@@ -1015,7 +1012,7 @@ Public Class Simulator
                     histStdDev = CDec(0.5D * CDbl(calcADU))
                 Else
                     Dim daysAvgFloat As Decimal = histADU
-                    Dim divisor As Integer = 65
+                    Dim divisor As Integer = _aduHistoryUsage * 5
                     Dim accum As Decimal = 0D
                     For Each sqdErrorValue As Decimal In sqdErrors
                         ' This divides by 65 fixed working days (13 weeks x 5), the same
