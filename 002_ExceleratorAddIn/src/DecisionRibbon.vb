@@ -57,7 +57,7 @@ Public Class DecisionRibbon
     End Sub
 
 
-    Private Sub ScheduleDmaButton_Click(sender As Object, e As RibbonControlEventArgs) Handles ScheduleExceleratorButton.Click
+    Private Sub ScheduleExceleratorButton_Click(sender As Object, e As RibbonControlEventArgs) Handles ScheduleExceleratorButton.Click
         ' This refuses to start while a cell is being edited, before any workbook object is
         ' touched.
         If Common.IsEditMode() Then
@@ -74,7 +74,7 @@ Public Class DecisionRibbon
                 ' included. With none the name stays "Excelerator Daily Process". With one
                 ' existing it becomes "Excelerator Daily Process 2", and with two it becomes
                 ' "Excelerator Daily Process 3".
-                Dim taskCount As Integer = ts.AllTasks.Where(Function(t) t.Path.Contains("Excelerator Daily Process")).Select(Function(t) t).Count
+                Dim taskCount As Integer = ts.AllTasks.Where(Function(t) t.Path.Contains("Excelerator Daily Process")).Count
                 If taskCount > 0 Then
                     taskCount += 1
                 End If
@@ -359,8 +359,6 @@ Public Class DecisionRibbon
                 If configSheet IsNot Nothing Then
                     newSheet = win.Application.ActiveWorkbook.Worksheets.Add(, configSheet)
                 Else
-                    Dim index As Integer = win.Application.ActiveWorkbook.Worksheets.Count
-                    Dim previousSheet As Excel.Worksheet = win.Application.ActiveWorkbook.Worksheets(index)
                     newSheet = win.Application.ActiveWorkbook.Worksheets.Add()
                 End If
                 newSheet.Name = Common.GetUniqueSheetName(win, "CurrencyRates", 0)
@@ -379,11 +377,10 @@ Public Class DecisionRibbon
                 Dim keyFields = {"FromCurrCode", "ToCurrCode", "BuyRate", "SellRate", "EffDate", "UserCode"}
                 Dim filteredFields As New List(Of FieldDef)
                 For Each k In keyFields
-                    Dim tmp1 As String = k
-                    Dim keyField = fields.Where(Function(f) f.Name = tmp1).FirstOrDefault()
+                    Dim keyField = fields.Where(Function(f) f.Name = k).FirstOrDefault()
                     If keyField Is Nothing OrElse keyField.Name = "" Then
                         keyField = New FieldDef
-                        keyField.Name = tmp1
+                        keyField.Name = k
                     End If
                     filteredFields.Add(keyField)
                 Next
@@ -451,16 +448,16 @@ Public Class DecisionRibbon
             ' The credentials only pre-fill the dialog. The calculation uses whatever values the
             ' user leaves in it.
             Dim credentials As SkyApiFunctions.Credentials = Await SkyApiFunctions.GetDemoUserCredentials()
-            Dim tmp = New EditRuntimeUrl(win, credentials.ToString(), credentials.Username, credentials.Password, credentials.Config)
-            If tmp.ShowDialog() = DialogResult.OK Then
+            Dim urlDialog = New EditRuntimeUrl(win, credentials.ToString(), credentials.Username, credentials.Password, credentials.Config)
+            If urlDialog.ShowDialog() = DialogResult.OK Then
 
                 ' The wait cursor and ScreenUpdating off come only after the dialog closes with
                 ' OK, never while it is open.
                 win.Application.Cursor = Excel.XlMousePointer.xlWait
                 win.Application.ScreenUpdating = False
 
-                Dim aduCalulator As ADUCalculator = New ADUCalculator()
-                Dim dataTable As ADUDataSet.OutputDataDataTable = Await aduCalulator.CalculateAsync(tmp.RuntimeURL, tmp.Username, tmp.Password, tmp.Config)
+                Dim aduCalculator As ADUCalculator = New ADUCalculator()
+                Dim dataTable As ADUDataSet.OutputDataDataTable = Await aduCalculator.CalculateAsync(urlDialog.RuntimeURL, urlDialog.Username, urlDialog.Password, urlDialog.Config)
 
                 Dim newSheet As Excel.Worksheet = Nothing
                 Dim configSheet As Excel.Worksheet = Nothing
@@ -472,8 +469,6 @@ Public Class DecisionRibbon
                 If configSheet IsNot Nothing Then
                     newSheet = win.Application.ActiveWorkbook.Worksheets.Add(, configSheet)
                 Else
-                    Dim index As Integer = win.Application.ActiveWorkbook.Worksheets.Count
-                    Dim previousSheet As Excel.Worksheet = win.Application.ActiveWorkbook.Worksheets(index)
                     newSheet = win.Application.ActiveWorkbook.Worksheets.Add()
                 End If
                 newSheet.Name = Common.GetUniqueSheetName(win, "ADU", 0)
