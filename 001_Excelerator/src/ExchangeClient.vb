@@ -805,36 +805,36 @@ Public Class ExchangeClient
 
             Dim folderUniqueId As String = Me.InternalFindFolder(ido.Tables(0).TableName)
 
-            Dim mChanges As DataTable
-            Dim dChanges As DataTable
-            Dim zChanges As DataTable
+            Dim addedChanges As DataTable
+            Dim deletedChanges As DataTable
+            Dim modifiedChanges As DataTable
 
-            mChanges = ido.Tables(0).GetChanges(DataRowState.Added)
-            dChanges = ido.Tables(0).GetChanges(DataRowState.Deleted)
-            zChanges = ido.Tables(0).GetChanges(DataRowState.Modified)
-            For Each changes As DataTable In {mChanges, dChanges, zChanges}
+            addedChanges = ido.Tables(0).GetChanges(DataRowState.Added)
+            deletedChanges = ido.Tables(0).GetChanges(DataRowState.Deleted)
+            modifiedChanges = ido.Tables(0).GetChanges(DataRowState.Modified)
+            For Each changes As DataTable In {addedChanges, deletedChanges, modifiedChanges}
                 If changes IsNot Nothing Then changes.TableName = folderUniqueId
             Next
 
-            If mChanges IsNot Nothing AndAlso mChanges.Rows.Count > 0 Then
+            If addedChanges IsNot Nothing AndAlso addedChanges.Rows.Count > 0 Then
                 Dim addedRows() As DataRow = ido.Tables(0).Rows.Cast(Of DataRow)().Where(Function(r) r.RowState = DataRowState.Added).ToArray()
-                Me.InternalInsert(mChanges)
+                Me.InternalInsert(addedChanges)
 
                 'The new ids go back into the caller's rows, so they can be updated or deleted later.
                 For Each col As String In {"_Id", "_LastModifiedTime"}
-                    If Not ido.Tables(0).Columns.Contains(col) Then ido.Tables(0).Columns.Add(col, mChanges.Columns(col).DataType)
+                    If Not ido.Tables(0).Columns.Contains(col) Then ido.Tables(0).Columns.Add(col, addedChanges.Columns(col).DataType)
                     For i = 0 To addedRows.Length - 1
-                        addedRows(i)(col) = mChanges.Rows(i)(col)
+                        addedRows(i)(col) = addedChanges.Rows(i)(col)
                     Next
                 Next
             End If
 
-            If zChanges IsNot Nothing AndAlso zChanges.Rows.Count > 0 Then
-                Me.InternalUpdate(zChanges)
+            If modifiedChanges IsNot Nothing AndAlso modifiedChanges.Rows.Count > 0 Then
+                Me.InternalUpdate(modifiedChanges)
             End If
 
-            If dChanges IsNot Nothing AndAlso dChanges.Rows.Count > 0 Then
-                Me.InternalDelete(dChanges)
+            If deletedChanges IsNot Nothing AndAlso deletedChanges.Rows.Count > 0 Then
+                Me.InternalDelete(deletedChanges)
             End If
 
             ido.AcceptChanges()

@@ -182,9 +182,9 @@ Public Class ExchangeViews
                                 ' A view whose XML cannot be parsed or deserialized is skipped
                                 ' silently and leaves thisView as it was.
                                 Try
-                                    Dim tmpXdoc As XDocument = XDocument.Parse(view.XML)
+                                    Dim viewXdoc As XDocument = XDocument.Parse(view.XML)
                                     vXserializer = New XmlSerializer(GetType(Schema.View))
-                                    Using reader As XmlReader = tmpXdoc.CreateReader()
+                                    Using reader As XmlReader = viewXdoc.CreateReader()
                                         thisView = CType(vXserializer.Deserialize(reader), Schema.View)
                                     End Using
                                 Catch
