@@ -141,9 +141,6 @@ namespace Dorsatix.WinStudio.Enums
 
         NO_TAB_STOP               = 0x0080000,	// 524288,  Keyboard won't navigate to this control
 
-        /// <summary>
-        /// The comment says this must be set before the component is created.
-        /// </summary>
         COMBO_AUTO_COMPLETE       = 0x0100000,	// 1048576,  Edit Comp = Enable Auto Complete Behaviour, note must be set before creating component, not in design
         VAL_ERR_STATUS_LINE       = 0x0200000,	// 2097152,  Display all messages on status line.
         GRID_DATE_COMBO           = 0x0400000,	// 4194304,  Column is datetimepicker type

@@ -11,7 +11,7 @@ namespace Dorsatix.WinStudio.Enums
         /// <summary>
         /// Indicates the system default scope (a choice of "not scoped") Used largely for metabrowser.  
         /// </summary>
-        ZENBEDOR_DEFAULT = 0,
+        VENDOR_DEFAULT = 0,
         /// <summary>
         /// Indicates the site default scope.  Used largely for metabrowser. 
         /// </summary>
@@ -23,7 +23,7 @@ namespace Dorsatix.WinStudio.Enums
         GROUP,
         ///<summary>
         /// Indicates the user scope.  SCOPEID should be set to loginid.
-        /// <remarks> Use of ZENBEDOR_DEFAULT for a given object indicates there
+        /// <remarks> Use of VENDOR_DEFAULT for a given object indicates there
         /// was no "custom entry", but that there is a default record</remarks>
         ///</summary>
         USER

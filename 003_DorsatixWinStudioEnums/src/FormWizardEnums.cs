@@ -30,10 +30,6 @@ namespace Dorsatix.WinStudio.Enums
     [FlagsAttribute]
     public enum FormWizardPropertyFlags
     {
-        /// <summary>
-        /// DETAIL_GRID and QUERY_CRITERIA_PRIMARY are both 1; the flag is read by the kind of
-        /// component.
-        /// </summary>
         NONE                       = 0x00000000, //       0
 
         // for containers specifies where components and containers 
@@ -46,6 +42,10 @@ namespace Dorsatix.WinStudio.Enums
         QUERY_RESULTS              = 0x00000004,  //     4
 
         // for grid components
+        /// <summary>
+        /// DETAIL_GRID and QUERY_CRITERIA_PRIMARY are both 1; the flag is read by the kind of
+        /// component.
+        /// </summary>
         DETAIL_GRID                = 0x00000001, //       1
     };
 

@@ -64,16 +64,16 @@ namespace ClientExample
 				Console.WriteLine("SaveForm(Items): " + forms.SaveForm(new SaveFormRequestData { TheForm = new FormDef { Name = "Items", Caption = "Items on hand" } }).Success);
 				foreach (FormDef held in forms.GetFormHierarchyDetails(new GetFormHierarchyDetailsRequestData()).HierarchyDetails.Forms)
 					Console.WriteLine("  held at the default scope: {0} ({1})", held.Name, held.Caption);
-				FormDef form = forms.LoadForm("Items", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "", FormLoadOptions.None).Form;
+				FormDef form = forms.LoadForm("Items", ScopeTypes.VENDOR_DEFAULT, "", "", "", FormLoadOptions.None).Form;
 				Console.WriteLine("LoadForm(Items): {0} ({1})", form.Name, form.Caption);
 
 				SaveGlobalObjectsRequestData globals = new SaveGlobalObjectsRequestData { StringTableName = "Default" };
 				globals.Strings.Add(new StringDef { Name = "sItems", Value = "Items on hand" });
 				globals.Validators.Add(new ValidatorDef { Name = "ItemExists" });
 				forms.SaveGlobalObjects(globals);
-				Console.WriteLine("LoadString(sItems): " + forms.LoadString("sItems", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "Default").Value);
-				Console.WriteLine("LoadValidator(ItemExists): " + forms.LoadValidator("ItemExists", ScopeTypes.ZENBEDOR_DEFAULT, "", "").Name);
-				Console.WriteLine("LoadString(sNone) is null: " + (forms.LoadString("sNone", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "Default") == null));
+				Console.WriteLine("LoadString(sItems): " + forms.LoadString("sItems", ScopeTypes.VENDOR_DEFAULT, "", "", "Default").Value);
+				Console.WriteLine("LoadValidator(ItemExists): " + forms.LoadValidator("ItemExists", ScopeTypes.VENDOR_DEFAULT, "", "").Name);
+				Console.WriteLine("LoadString(sNone) is null: " + (forms.LoadString("sNone", ScopeTypes.VENDOR_DEFAULT, "", "", "Default") == null));
 
 				SaveExplorerRequestData explorer = new SaveExplorerRequestData { UserName = user };
 				explorer.Nodes.Add(new ExplorerNodeDef { Name = "Inventory" });

@@ -141,11 +141,11 @@ namespace CSharpTests
 				Assert.Equal("Mine", forms.LoadForm("Items", ScopeTypes.USER, "", "sa", "", FormLoadOptions.None).Form.Caption);
 				Assert.Equal("Everyone's", forms.LoadForm("Items", ScopeTypes.USER, "", "clerk", "", FormLoadOptions.None).Form.Caption);
 				Assert.Throws<MGException>(() => forms.LoadForm("Orders", ScopeTypes.USER, "", "sa", "", FormLoadOptions.ExactScopeMatch));
-				Assert.Equal(new[] { "USER", "ZENBEDOR_DEFAULT" }, forms.GetFormHierarchy(new GetFormHierarchyRequestData { FormName = "Items" }).HierarchyMap.Scopes.Select(x => x.ScopeType.ToString()));
+				Assert.Equal(new[] { "USER", "VENDOR_DEFAULT" }, forms.GetFormHierarchy(new GetFormHierarchyRequestData { FormName = "Items" }).HierarchyMap.Scopes.Select(x => x.ScopeType.ToString()));
 				Assert.Equal(new[] { "Items", "Orders" }, forms.GetFormHierarchyDetails(new GetFormHierarchyDetailsRequestData()).HierarchyDetails.Forms.Select(f => f.Name));
 
 				forms.SaveForm(new SaveFormRequestData { TheForm = new FormDef { Name = "Orders" }, Delete = true });
-				Assert.Contains("Orders", Assert.Throws<MGException>(() => forms.LoadForm("Orders", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "", FormLoadOptions.None)).Message);
+				Assert.Contains("Orders", Assert.Throws<MGException>(() => forms.LoadForm("Orders", ScopeTypes.VENDOR_DEFAULT, "", "", "", FormLoadOptions.None)).Message);
 			}
 		}
 
@@ -160,9 +160,9 @@ namespace CSharpTests
 				globals.Validators.Add(new ValidatorDef { Name = "ItemExists" });
 				forms.SaveGlobalObjects(globals);
 
-				Assert.Equal("Items", forms.LoadString("sItems", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "Default").Value);
-				Assert.Null(forms.LoadString("sItems", ScopeTypes.ZENBEDOR_DEFAULT, "", "", "Other"));
-				Assert.Equal("ItemExists", forms.LoadValidator("ItemExists", ScopeTypes.ZENBEDOR_DEFAULT, "", "").Name);
+				Assert.Equal("Items", forms.LoadString("sItems", ScopeTypes.VENDOR_DEFAULT, "", "", "Default").Value);
+				Assert.Null(forms.LoadString("sItems", ScopeTypes.VENDOR_DEFAULT, "", "", "Other"));
+				Assert.Equal("ItemExists", forms.LoadValidator("ItemExists", ScopeTypes.VENDOR_DEFAULT, "", "").Name);
 				Assert.Null(forms.LoadValidator("ItemExists", ScopeTypes.GROUP, "Buyers", ""));
 				LoadGlobalObjectsRequestData load = new LoadGlobalObjectsRequestData { StringTableName = "Default", Strings = { "sItems", "sNone" } };
 				Assert.Equal(new[] { "sNone" }, forms.LoadGlobalObjects(load).NoExistStringNames);

@@ -13,7 +13,7 @@ namespace Dorsatix.FormServer.Protocol
 	/// </summary>
 	public class ScopeInfo
 	{
-		public ScopeTypes ScopeType = ScopeTypes.ZENBEDOR_DEFAULT;
+		public ScopeTypes ScopeType = ScopeTypes.VENDOR_DEFAULT;
 		public string GroupName = string.Empty;
 		public string UserName = string.Empty;
 
