@@ -217,13 +217,13 @@ namespace Dorsatix.IDO.Protocol
 			this.LinkBy = null;
 			if (!string.IsNullOrEmpty(linkBySpec))
 			{
-				char[] delimitarry = new char[1];
+				char[] delimitArray = new char[1];
 				char[] equaldelimit = new char[1];
-				delimitarry[0]=',';
+				delimitArray[0]=',';
 				equaldelimit[0]='=';
 				// An empty entry such as the one in "A=B,,C=D" is dropped; an entry without "="
 				// throws IndexOutOfRangeException when the second side is read.
-				string[] linkByArray = linkBySpec.Split(delimitarry, StringSplitOptions.RemoveEmptyEntries);
+				string[] linkByArray = linkBySpec.Split(delimitArray, StringSplitOptions.RemoveEmptyEntries);
 				this.LinkBy = new PropertyPair[linkByArray.Length];
 				for (int i = 0; i < linkByArray.Length; i++)
 				{

@@ -462,11 +462,11 @@ namespace Dorsatix.IDO.Protocol
 			// Linear search that returns the first match, or null when no item has that number.
 			IDOUpdateItem retResult = null;
 
-			foreach( IDOUpdateItem udpateItem in this )
+			foreach( IDOUpdateItem updateItem in this )
 			{
-				if ( udpateItem.ItemNumber == itemNumber )
+				if ( updateItem.ItemNumber == itemNumber )
 				{
-					retResult = udpateItem;
+					retResult = updateItem;
 					break;
 				}
 			}
