@@ -210,8 +210,8 @@ Public Class ExchangeViews
 
             'return view schema
             Return thisView
-        Catch excho As ExchangeException
-            Throw excho
+        Catch exch As ExchangeException
+            Throw exch
         Catch ex As Exception
             Throw ex
         End Try
