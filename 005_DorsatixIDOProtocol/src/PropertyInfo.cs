@@ -82,8 +82,8 @@ namespace Dorsatix.IDO.Protocol
 			this.AddMDItemValue(PropertyMDItem.DomainProperty, propInfo.DomainProperty);
 			this.AddMDItemValue(PropertyMDItem.InputMask, propInfo.InputMask);
 			this.AddMDItemValue(PropertyMDItem.Justify, propInfo.JustifyFormat);
-			this.XmlInlineList = (string)propInfo.InlineList;
-			this.XmlValidators = (string)propInfo.Validators;
+			this.XmlInlineList = propInfo.InlineList;
+			this.XmlValidators = propInfo.Validators;
 				 
 			// Identity takes priority; a property flagged as both ID and warnings records only
 			// Identity.

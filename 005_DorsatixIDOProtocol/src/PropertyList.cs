@@ -132,7 +132,7 @@ namespace Dorsatix.IDO.Protocol
 				}
 				else
 				{
-					this.propertyList[index] = (string) value;
+					this.propertyList[index] = value;
 				}
 			}
 		}
