@@ -77,8 +77,6 @@ Public Class ExchangeViews
                         For i As Integer = 0 To profileFolderElements.GetUpperBound(0)
                             If i = 0 Then
                                 mapiFolder = [nameSpace].Folders(profileFolderElements(i))
-                            ElseIf i = profileFolderElements.GetUpperBound(0) Then
-                                mapiFolder = mapiFolder.Folders(profileFolderElements(i))
                             Else
                                 mapiFolder = mapiFolder.Folders(profileFolderElements(i))
                             End If
@@ -160,8 +158,6 @@ Public Class ExchangeViews
                         For i As Integer = 0 To profileFolderElements.GetUpperBound(0)
                             If i = 0 Then
                                 mapiFolder = [nameSpace].Folders(profileFolderElements(i))
-                            ElseIf i = profileFolderElements.GetUpperBound(0) Then
-                                mapiFolder = mapiFolder.Folders(profileFolderElements(i))
                             Else
                                 mapiFolder = mapiFolder.Folders(profileFolderElements(i))
                             End If
